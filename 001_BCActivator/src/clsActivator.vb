@@ -342,7 +342,7 @@ Public Const EventsId As String = "0d5d063d-f9f9-4f61-80fa-f18241809cb4"
         actSize = Len(sActKey)
         If (actSize < 20) Then
             For i = 1 To 20 - actSize
-                sActKey = sActKey & Mid(sActKey, i + 2)
+                sActKey = sActKey & Mid(sActKey, i + 2, 1)
             Next i
         End If
 

@@ -168,6 +168,7 @@ Public Class clsCfgRdr
             ' Retrieve the next file element
             '
         Loop While bMoreData
+        bOK = True
 
         '
         ' ****************************************************************************

@@ -1,0 +1,39 @@
+Imports System.IO
+Imports Xunit
+
+Public Class ActivatorTests
+
+    Private Shared Function NewActivator(ByVal serial As String) As BCActivator.clsActivator
+        Dim csv As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".csv")
+        File.WriteAllLines(csv, New String() { _
+            """Serial_Number"",""Product_Name""", _
+            """SN1001"",""M1326-0010""", _
+            """SN2002"",""X9999-0000"""})
+        Dim act As New BCActivator.clsActivator()
+        act.TestMode = True
+        act.SpreadsheetFilePath = csv
+        act.SerialNumber = serial
+        Return act
+    End Function
+
+    <Fact>
+    Public Sub CalculateActivationKey_ListedSerialGivesKeyAndTier()
+        Dim act = NewActivator("SN1001")
+        Dim key As String = act.CalculateActivationKey("REG-ABC")
+        Assert.Equal(20, key.Length)
+        Assert.Matches("^[0-9A-Z]{20}$", key)
+        Assert.Equal("Gold", act.LicenseVersion)
+        Assert.Equal(key, NewActivator("SN1001").CalculateActivationKey("REG-ABC"))
+    End Sub
+
+    <Fact>
+    Public Sub CalculateActivationKey_UnlistedOrForeignSerialGivesDemo()
+        For Each serial As String In New String() {"SN7777", "SN2002"}
+            Dim act = NewActivator(serial)
+            act.ProductNumber = "M1326-0020"
+            Assert.Equal("", act.CalculateActivationKey("REG-ABC"))
+            Assert.NotEqual("", act.ErrorDescription)
+            Assert.Equal("Demo", act.LicenseVersion)
+        Next
+    End Sub
+End Class
