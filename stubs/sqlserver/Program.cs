@@ -5,6 +5,7 @@
 // browser's instance requests on UDP 1434. Each database is one SQLite file (Engine.cs).
 //
 //   mono SqlServerStandIn.exe [--port 1433] [--data DIR] [--root DIR] [--instance SQLEXPRESS]...
+//                             [--browser-port 1434 (0: no browser)]
 //
 // --root is the folder that Windows paths in BACKUP and RESTORE are taken relative to, as Mono
 // with MONO_IOMAP=all takes them relative to the client's current folder ("c:\x" is
@@ -23,7 +24,7 @@ namespace SqlServerStandIn
     {
         static void Main(string[] args)
         {
-            int port = 1433;
+            int port = 1433, browserPort = 1434;
             string data = "data", root = ".";
             List<string> instances = new List<string>();
             for (int i = 0; i + 1 < args.Length; i += 2)
@@ -32,6 +33,7 @@ namespace SqlServerStandIn
                 else if (args[i] == "--data") data = args[i + 1];
                 else if (args[i] == "--root") root = args[i + 1];
                 else if (args[i] == "--instance") instances.Add(args[i + 1]);
+                else if (args[i] == "--browser-port") browserPort = int.Parse(args[i + 1]);
             }
             Engine.DataDir = Path.GetFullPath(data);
             Engine.Root = Path.GetFullPath(root);
@@ -43,8 +45,8 @@ namespace SqlServerStandIn
 
             TcpListener listener = new TcpListener(IPAddress.Loopback, port);
             listener.Start();
-            if (instances.Count > 0)
-                new Thread(() => Browser(port, instances)) { IsBackground = true }.Start();
+            if (instances.Count > 0 && browserPort > 0)
+                new Thread(() => Browser(browserPort, port, instances)) { IsBackground = true }.Start();
             Console.WriteLine("SQL Server stand-in on 127.0.0.1:" + port + ", data in " + Engine.DataDir);
             while (true)
             {
@@ -55,9 +57,9 @@ namespace SqlServerStandIn
 
         /// <summary>SQL Server Browser: answers CLNT_UCAST_INST (4) for the served instances, and the
         /// list requests (2, 3) with all of them.</summary>
-        static void Browser(int port, List<string> instances)
+        static void Browser(int browserPort, int port, List<string> instances)
         {
-            UdpClient udp = new UdpClient(new IPEndPoint(IPAddress.Any, 1434));
+            UdpClient udp = new UdpClient(new IPEndPoint(IPAddress.Loopback, browserPort));
             while (true)
             {
                 IPEndPoint from = null;

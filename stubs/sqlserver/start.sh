@@ -8,6 +8,7 @@
 #
 # SQLSTANDIN_DATA: folder of the databases (default /tmp/sqlstandin/PORT). SQLSTANDIN_ROOT: the
 # folder that the clients run in, where Windows paths of BACKUP/RESTORE land (default: here).
+# SQLSTANDIN_BROWSER_PORT: 0 for no browser (default 1434).
 # Prints "pid N" for a stand-in it started (stop it with kill N), or "running" when the port
 # already answers; then the client's environment.
 set -e
@@ -56,6 +57,7 @@ else
   fi
   args=(--port "$port" --data "$data" --root "$root")
   for i in "${instances[@]}"; do args+=(--instance "$i"); done
+  args+=(--browser-port "${SQLSTANDIN_BROWSER_PORT:-1434}")
   mkdir -p "$data"
   nohup mono "$exe" "${args[@]}" >"$data.log" 2>&1 &
   pid=$!
