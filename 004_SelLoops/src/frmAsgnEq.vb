@@ -68,6 +68,7 @@ Public Class frmAsgnEq
     End Sub
 
     Private Sub frmAsgnEq_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        LocalizeForm()
         GroupBox1.Text = msBrowsing
         moDB = New DbSetup.DatabaseSetup(moErrLog)
         If moDB Is Nothing Then

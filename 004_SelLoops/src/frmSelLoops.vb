@@ -709,8 +709,8 @@ Public Class frmSelLoops
                 If Not moErrLog Is Nothing Then moErrLog.LogEvent(LogType.Error, LogTargets.EventLog, "Error in frmSelLoop.RefreshloopsGrid set datasource - " & ex.ToString)
             End Try
 
-            ' All columns start read-only. Only AliasName and the hidden InitialSetpoint are
-            ' opened for editing, and a read-only recipe closes them again.
+            ' All columns start read-only. Only AliasName and InitialSetpoint are opened for
+            ' editing, and a read-only recipe closes them again.
             Try
                 'Set column format for each column
                 For intColNum As Integer = 0 To .Columns.Count - 1
@@ -730,7 +730,6 @@ Public Class frmSelLoops
                 .Columns.Item("InActive").Visible = False
                 .Columns.Item("AliasName").ReadOnly = False
                 .Columns.Item("InitialSetpoint").ReadOnly = False
-                .Columns.Item("InitialSetpoint").Visible = False
                 .Columns.Item("LoopName").Width = 110
                 .Columns.Item("AliasName").Width = 110
                 .Columns.Item("LoopShutdown").Visible = False

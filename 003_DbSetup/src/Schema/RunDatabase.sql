@@ -1,7 +1,7 @@
 -- A run's database: the equipment and loops of the run, and its EFT periods (the last row is the
 -- current one; an EndTime after 1800 means the run has ended).
 CREATE TABLE Equipment (
-    EquipmentID int IDENTITY(1,1) PRIMARY KEY,
+    EquipmentID numeric(18,0) IDENTITY(1,1) PRIMARY KEY,
     EquipmentName nvarchar(50) NOT NULL,
     OPCServer nvarchar(255) NOT NULL,
     Description nvarchar(255)
@@ -11,7 +11,7 @@ CREATE TABLE Loops (
     UserName nvarchar(50),
     LoopName nvarchar(50) NOT NULL,
     AliasName nvarchar(50),
-    EquipmentID int REFERENCES Equipment (EquipmentID),
+    EquipmentID numeric(18,0) REFERENCES Equipment (EquipmentID),
     InitialSetpoint real,
     OPCServerTagIDSP nvarchar(255),
     OPCServerTagIDPV nvarchar(255),
