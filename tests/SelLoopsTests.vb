@@ -184,7 +184,8 @@ Public Class SelLoopsTests
         Assert.Equal(CSng(oAll.Rows(0)("LoopID")), oNotices(1).X)
         Assert.Equal("RunRemove", oNotices(1).BatchName)
         Assert.Equal(1, GridRows(oForm).Count)
-        oForm.Close()
+        Ctl(Of Button)(oForm, "btnCls").PerformClick()
+        Assert.Equal("Loops Closing", oNotices.Last().Message)
     End Sub
 
     <Fact>
@@ -237,7 +238,11 @@ Public Class SelLoopsTests
         Expand(tv, Freezer)
         Click(tv, Freezer & "\Frz2")
         RaiseEvent_(tv, "OnDoubleClick", EventArgs.Empty)
-        oForm.Close()
+        Assert.Equal("Frz2", GridRows(oForm)(0).Cells("Equipment").Value)
+        Ctl(Of Button)(oForm, "btnClear").PerformClick()
+        Assert.True(GridRows(oForm).All(Function(r) r.Cells("Equipment").Value Is Nothing))
+        RaiseEvent_(tv, "OnDoubleClick", EventArgs.Empty)
+        Ctl(Of Button)(oForm, "btnClose").PerformClick()
         Dim oLoops As DataRow() = Rows("Assign", "Loops")
         Dim oEquipment As DataRow() = Rows("Assign", "Equipment")
         Assert.Equal({"Frz1", "Frz2"}, oEquipment.Select(Function(r) r("EquipmentName")))
