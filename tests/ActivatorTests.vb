@@ -36,4 +36,31 @@ Public Class ActivatorTests
             Assert.Equal("Demo", act.LicenseVersion)
         Next
     End Sub
+
+    <Fact>
+    Public Sub CalculateActivationKey_RecordsTheRegistrationAndRefusesTheFourth()
+        SqlStandIn.Start()
+        Dim database As String = "Activations" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        SqlStandIn.Execute("master", "CREATE DATABASE [" & database & "]")
+        SqlStandIn.Execute(database, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Registrations.sql")))
+        For i As Integer = 1 To 4
+            Dim act = NewActivator("SN1001")
+            act.TestMode = False
+            act.ServerName = "SQLEXPRESS"
+            act.DatabaseName = database
+            act.DataTableName = "Registrations"
+            act.FirstName = "Ada"
+            act.LastName = "Lovelace"
+            act.Organization = "Lab"
+            Dim key As String = act.CalculateActivationKey("REG-ABC")
+            If i < 4 Then
+                Assert.True(key.Length = 20, act.ErrorDescription)
+                Assert.Equal("Registration and Activation completed successfully.", act.ErrorDescription)
+            Else
+                Assert.Equal("", key)
+                Assert.Equal("This serial number has already been registered three times.", act.ErrorDescription)
+                Assert.Equal("Demo", act.LicenseVersion)
+            End If
+        Next
+    End Sub
 End Class

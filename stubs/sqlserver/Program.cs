@@ -292,7 +292,7 @@ namespace SqlServerStandIn
             foreach (Column c in r.Columns)
             {
                 output.Write(new byte[4], 0, 4);
-                U16((c.Nullable ? 1 : 0) | (c.Identity ? 0x10 : c.Table != null ? 0x04 : 0x08));
+                U16((c.Nullable ? 1 : 0) | (c.Identity ? 0x10 : c.Table != null ? 0x08 : 0));   // updatable "unknown" for table columns
                 TypedValue.WriteType(output, c);
                 BVarChar(output, c.Name);
             }

@@ -36,9 +36,12 @@ if ! grep -q "$realm" /etc/krb5.conf 2>/dev/null; then
 EOF
 fi
 [ -e /var/lib/krb5kdc/principal ] || kdb5_util create -s -r "$realm" -P "standin-$RANDOM$RANDOM" >/dev/null
-pgrep -x krb5kdc >/dev/null || krb5kdc
+if ! (echo > /dev/tcp/127.0.0.1/88) 2>/dev/null; then
+  krb5kdc
+  for _ in $(seq 50); do (echo > /dev/tcp/127.0.0.1/88) 2>/dev/null && break; sleep 0.1; done
+fi
 user=$(id -un)
-for name in "$user" $(for h in $(hostname) $(hostname -f) localhost; do for s in "$port" "${instances[@]}"; do echo "MSSQLSvc/$h:$s"; echo "MSSQLSvc/$h:${s,,}"; done; done | sort -u); do
+for name in "$user" $(for h in $(hostname) $(hostname -f 2>/dev/null) localhost; do for s in "$port" "${instances[@]}"; do echo "MSSQLSvc/$h:$s"; echo "MSSQLSvc/$h:${s,,}"; done; done | sort -u); do
   kadmin.local -q "getprinc $name" 2>/dev/null | grep -q "^Principal:" || kadmin.local -q "addprinc -randkey $name" >/dev/null 2>&1
 done
 if ! klist -s 2>/dev/null; then
