@@ -18,6 +18,8 @@ if [ $# -gt 1 ]; then instances=("${@:2}"); elif [ $# -eq 0 ]; then instances=(S
 data=${SQLSTANDIN_DATA:-/tmp/sqlstandin/$port}
 root=${SQLSTANDIN_ROOT:-$PWD}
 realm=STANDIN.LOCAL
+exec 9>/tmp/sqlstandin.lock   # one start at a time (test projects run side by side)
+flock 9
 
 # Kerberos: realm, KDC, service principals, the caller's ticket.
 if ! grep -q "$realm" /etc/krb5.conf 2>/dev/null; then
@@ -37,7 +39,7 @@ EOF
 fi
 [ -e /var/lib/krb5kdc/principal ] || kdb5_util create -s -r "$realm" -P "standin-$RANDOM$RANDOM" >/dev/null
 if ! (echo > /dev/tcp/127.0.0.1/88) 2>/dev/null; then
-  krb5kdc
+  krb5kdc 9>&-
   for _ in $(seq 50); do (echo > /dev/tcp/127.0.0.1/88) 2>/dev/null && break; sleep 0.1; done
 fi
 user=$(id -un)
@@ -55,14 +57,14 @@ if (echo > "/dev/tcp/127.0.0.1/$port") 2>/dev/null; then
 else
   exe=$(ls -t "$here"/bin/*/net48/SqlServerStandIn.exe 2>/dev/null | head -1)
   if [ -z "$exe" ]; then
-    dotnet build "$here/SqlServerStandIn.csproj" >/dev/null
+    dotnet build "$here/SqlServerStandIn.csproj" >/dev/null 9>&-
     exe=$(ls -t "$here"/bin/*/net48/SqlServerStandIn.exe | head -1)
   fi
   args=(--port "$port" --data "$data" --root "$root")
   for i in "${instances[@]}"; do args+=(--instance "$i"); done
   args+=(--browser-port "${SQLSTANDIN_BROWSER_PORT:-1434}")
   mkdir -p "$data"
-  nohup mono "$exe" "${args[@]}" >"$data.log" 2>&1 &
+  nohup mono "$exe" "${args[@]}" >"$data.log" 2>&1 9>&- &
   pid=$!
   for _ in $(seq 50); do (echo > "/dev/tcp/127.0.0.1/$port") 2>/dev/null && break; sleep 0.2; done
   echo "pid $pid"
