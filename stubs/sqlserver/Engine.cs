@@ -199,8 +199,8 @@ namespace SqlServerStandIn
                     File.Copy(file, path, true);
                 else
                 {
-                    if (file != null && file.Equals(connection == null ? null : connection.DataSource)) Dispose();
-                    File.Copy(path, file ?? Path.Combine(DataDir, name + ".sqlite"), true);
+                    if (file != null) File.Delete(file);   // sessions still holding the old file keep it until they reopen
+                    File.Copy(path, file ?? Path.Combine(DataDir, name + ".sqlite"));
                 }
             }
             else if (verb == "EXEC" || verb == "EXECUTE")
