@@ -19,7 +19,6 @@ Public Class SelLoopsFixture
     Public Sub New()
         Dim sRoot As String = Path.Combine(Path.GetTempPath(), "selloops-tests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(sRoot, "opc"))
-        Environment.CurrentDirectory = sRoot
         Environment.SetEnvironmentVariable("OPC_SERVER_FOLDER", Path.Combine(sRoot, "opc"))
         Register("Quavovex.ULTFreezer.1", "Frz1.Temp.PV", "Frz1.Temp.SP", "Frz1.Temp.OU", "Frz1.Temp.Mode", "Frz1.Temp.Units", "Frz1.Temp.Shutdown",
                  "Frz1.Door.PV", "Frz1.Door.Units", "Frz1.Firmware", "Frz2.Temp.PV", "Frz2.Temp.SP", "Frz2.Temp.Units")
@@ -202,9 +201,10 @@ Public Class SelLoopsTests
     <Fact>
     Public Sub Print_PrintsTheDialogToAFile()
         Dim oForm As Form = Open("Recipe", "Print")
-        msPrintFile = Path.Combine(Environment.CurrentDirectory, "print.ps")
+        msPrintFile = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".ps")
         Ctl(Of Button)(oForm, "btnPrt").PerformClick()
         Assert.StartsWith("%!PS", File.ReadAllText(msPrintFile))
+        File.Delete(msPrintFile)
         oForm.Close()
     End Sub
 
@@ -353,7 +353,7 @@ Public Class SelLoopsTests
             ElseIf oOpen.Text = "Save As" AndAlso oOpen.Visible Then
                 ' Mono's file dialog deadlocks when closed while it still makes its thumbnails.
                 miSaveAsTicks += 1
-                If miSaveAsTicks < 10 Then Continue For
+                If miSaveAsTicks < 20 Then Continue For
                 oOpen.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle <> ComboBoxStyle.DropDownList).Text = msPrintFile
                 oOpen.Controls.OfType(Of Button).Single(Function(b) b.Text = "Save").PerformClick()
             End If
