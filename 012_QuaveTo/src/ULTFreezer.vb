@@ -8,6 +8,7 @@ Imports System.Reflection
 ''' Polls freezer units on up to two serial ports. It publishes each configured reading as a tag
 ''' and queues operators' writes, which are sent between reads.
 ''' </summary>
+<Runtime.InteropServices.ProgId("Quavovex.ULTFreezer.1")>
 Public Class ULTFreezer
     Inherits GenericServer
 
