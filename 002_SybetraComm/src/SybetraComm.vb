@@ -221,7 +221,7 @@ Public Class SybetraComm
       For i = 0 To bytCount - 1
         bTxData(i + 1) = bAsciiData(i)
       Next
-      mComError = True
+      mComError = False
       i = 0
       Try
         ' A byte is written only once the output buffer is empty, polling every 15 ms, so with
@@ -316,9 +316,7 @@ Public Class SybetraComm
       ' After more than 255 bytes without a terminator, or a timeout, the bytes received are
       ' dropped.
       If Not mComError Then
-        Dim bByteBuffer(readbuffer.Count) As Byte
-        readbuffer.CopyTo(bByteBuffer)
-        sReadBuffer = System.Text.Encoding.ASCII.GetString(bByteBuffer)
+        sReadBuffer = System.Text.Encoding.ASCII.GetString(readbuffer.ToArray)
       End If
     Catch ex As Exception
       oLogger.LogEvent(NbsEventLogger.NBSEventLogger.LogType.TroubleShoot, NbsEventLogger.NBSEventLogger.LogTargets.File, mModName & "." & mProcName & ":Error occurred while receiving data. " & ex.Message)
