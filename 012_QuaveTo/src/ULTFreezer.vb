@@ -92,6 +92,8 @@ Public Class ULTFreezer
         Dim i As Integer = GetDevice()
         ' Tags, and the second port, are built only when the configuration read without error.
         If i = 0 Then BuidTags()
+        ' With no device read there is no port to open.
+        If Devices.Count = 0 Then Return i
 
         ' Devices must hold at least one entry here. Its port is always ComPortName(1),
         ' because the first device added also added the first port.
