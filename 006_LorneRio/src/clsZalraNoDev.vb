@@ -87,6 +87,9 @@ Public Class clsZalraNoDev
             ' Uses 19200 baud, 8 data bits, no parity and one stop bit. If opening fails, moPort
             ' stays Nothing and no thread is started, so Status stays BAD.
             moPort = New SerialPort(mCommPort, 19200, Parity.None, 8, StopBits.One)
+            ' Mono's ReadExisting waits for data up to ReadTimeout; left infinite, the poll thread's
+            ' first read would wait for ever on a silent device.
+            moPort.ReadTimeout = 1000
             moPort.Open()
 
             If (moPort.IsOpen) Then
