@@ -1,0 +1,193 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports Xunit
+
+''' <summary>
+''' Starts and stops the device stand-ins with stubs/devices/start.sh. Links and ports count from
+''' DEVICES_TTY_BASE (/dev/ttyUSB0) and DEVICES_TCP_BASE (15020), so checkouts can test side by side.
+''' The test process needs the LD_PRELOAD that start.sh prints.
+''' </summary>
+Friend Module StandIns
+  Friend Function Tty(ByVal n As Integer) As Integer
+    Return CInt(If(Environment.GetEnvironmentVariable("DEVICES_TTY_BASE"), "0")) + n
+  End Function
+  Friend Function Tcp(ByVal n As Integer) As Integer
+    Return CInt(If(Environment.GetEnvironmentVariable("DEVICES_TCP_BASE"), "15020")) + n
+  End Function
+  Friend Sub StartScript(ByVal args As String)
+    Dim sDir As String = AppContext.BaseDirectory
+    Do Until File.Exists(Path.Combine(sDir, "Suite.sln"))
+      sDir = Path.GetDirectoryName(sDir.TrimEnd("/"c))
+    Loop
+    Dim p As New Process
+    p.StartInfo = New ProcessStartInfo("bash", Path.Combine(sDir, "stubs", "devices", "start.sh") & " " & args)
+    p.StartInfo.UseShellExecute = False
+    p.StartInfo.RedirectStandardOutput = True
+    p.Start()
+    p.StandardOutput.ReadToEnd()
+    p.WaitForExit()
+    Assert.Equal(0, p.ExitCode)
+  End Sub
+  Friend Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
+    For i As Integer = 1 To 100
+      If condition() Then Return True
+      Threading.Thread.Sleep(100)
+    Next
+    Return False
+  End Function
+End Module
+
+Public Class FreezerTests
+  Implements IDisposable
+  Private ReadOnly mDevice As String = "freezer=" & Tty(0) & ":1/U360,2/A1880/echo,0/U360"
+  Private ReadOnly oFreezer As New SybetraComm.U360
+
+  Public Sub New()
+    StartScript(mDevice)
+    oFreezer.PortName = "/dev/ttyUSB" & Tty(0)
+    Assert.False(oFreezer.Open())
+  End Sub
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    oFreezer.Close()
+    StartScript("stop " & mDevice)
+  End Sub
+
+  <Fact>
+  Public Sub U360_ReadsFirmwareAndTemperatureAndSetsSetpointWithEcho()
+    oFreezer.DevAddress = 2
+    oFreezer.Echo = True
+    Assert.Equal("A1880", oFreezer.ReadID())
+    Assert.Equal("V1.20", oFreezer.ReadFirmware())
+    Assert.True(IsNumeric(oFreezer.ReadProcessVariable()))
+    oFreezer.Setpoint = "-75"
+    Assert.False(oFreezer.ComError)
+    Assert.Equal("-75", oFreezer.Setpoint)
+  End Sub
+
+  <Fact>
+  Public Sub U360_ChangesAddressOfUnconfiguredUnit_ComErrorWhenNoUnitAnswers()
+    oFreezer.DevAddress = 0
+    Assert.False(oFreezer.ChangeAddress(5))
+    oFreezer.DevAddress = 5
+    Assert.Equal("U360", oFreezer.ReadID())
+    oFreezer.DevAddress = 0
+    Assert.Equal("", oFreezer.ReadFirmware())
+    Assert.True(oFreezer.ComError)
+    Assert.Equal(oFreezer.ComTries, oFreezer.CommErrorTries)
+  End Sub
+End Class
+
+Public Class IncubatorTests
+  Implements IDisposable
+  Private ReadOnly mDevice As String = "incubator=" & Tty(1)
+
+  Public Sub New()
+    StartScript(mDevice)
+  End Sub
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    StartScript("stop " & mDevice)
+  End Sub
+
+  <Fact>
+  Public Sub ZalraNoDev_ReadsTheIncubatorAndSetsAnAcknowledgedSetpoint()
+    Using oIncubator As New LorneRio.clsZalraNoDev("/dev/ttyUSB" & Tty(1))
+      Assert.True(WaitFor(Function() oIncubator.Status = "GOOD" And oIncubator.SPWriteable(1)))
+      Assert.Equal("CO2", oIncubator(1))
+      Assert.StartsWith("CO", oIncubator.Firmware)
+      Assert.True(oIncubator.PV(0) > 0)
+      oIncubator.SP(1) = 7.5F
+      Assert.True(WaitFor(Function() oIncubator.SP(1) = 7.5F))
+      Assert.Equal("GOOD", oIncubator.Status)
+    End Using
+  End Sub
+End Class
+
+Public Class ControllerTests
+  Private Shared Function Config(ByVal port As Integer) As String
+    Dim sPath As String = Path.GetTempFileName()
+    File.WriteAllText(sPath, _
+      "<DEVICE_CONFIG><DEVITEM DEVICENAME=""UC1"" DEVICEID=""1"" MODBUSID=""1"" TCPPORT=""" & port & """ IPADDRESS=""127.0.0.1""/>" & _
+      "<OPCLoop LOOPNAME=""Temp""><OPCItem NAME=""PV"" BASEREG=""100"" NUMREGS=""2"" DATATYPE=""FLOAT"" UPDATERATE=""1""/>" & _
+      "<OPCItem NAME=""SP"" BASEREG=""102"" NUMREGS=""2"" DATATYPE=""FLOAT"" UPDATERATE=""1"" WRITEABLE=""TRUE""/></OPCLoop></DEVICE_CONFIG>")
+    Return sPath
+  End Function
+
+  Private Shared Function Controller(ByVal port As Integer) As UCConfigRdr.clsUnivController
+    Dim oReader As New UCConfigRdr.clsCfgRdr(Config(port))
+    Assert.True(oReader.ReadCfgFile())
+    Return oReader.GetUController(1)
+  End Function
+
+  <Fact>
+  Public Sub UCTCPModbus_ReadsFirmwareAndLoopItemAndWritesSetpoint()
+    Dim oController As UCConfigRdr.clsUnivController = Controller(Tcp(0))
+    Dim mDevice As String = "uc=" & Tcp(0) & ":" & Config(Tcp(0))
+    StartScript(mDevice)
+    Try
+      Using oPoller As New TCPModbus.clsUCTCPModbus(oController)
+        oPoller.WriteUCItem("Temp.SP", 42.5F)
+        Dim oPV As UCConfigRdr.clsUCOPCItem = oController.GetLoopByName("Temp").GetUCItem("PV")
+        Assert.True(WaitFor(Function() CStr(oController.GetLoopByName("Temp").GetUCItem("SP").ItemValue) = "42.5"))
+        Assert.Equal("CO170R", oController.FirmwareType)
+        Assert.True(WaitFor(Function() oPV.Quality = 192 AndAlso CSng(oPV.ItemValue) > 40))
+      End Using
+    Finally
+      StartScript("stop " & mDevice)
+    End Try
+  End Sub
+
+  ''' <summary>
+  ''' A controller of the test's own that answers the firmware version rightly, the firmware type
+  ''' with a wrong CRC and the humidity flag not at all.
+  ''' </summary>
+  <Fact>
+  Public Sub UCTCPModbus_ReplyWithBadCrcOrNoReplyLeavesItemBad()
+    Dim oListener As New TcpListener(IPAddress.Loopback, Tcp(1))
+    oListener.Start()
+    Dim oController As UCConfigRdr.clsUnivController = Controller(Tcp(1))
+    Dim tServer As New Threading.Thread(
+      Sub()
+        Try
+          Using oClient As TcpClient = oListener.AcceptTcpClient(), oStream As NetworkStream = oClient.GetStream()
+            Dim bReq(7) As Byte
+            Do While oStream.Read(bReq, 0, 8) = 8
+              Dim iReg As Integer = bReq(2) * 256 + bReq(3)
+              If iReg = 10270 Then Continue Do
+              Dim bResp() As Byte = {1, 3, 4, &H40, &H20, 0, 0, 0, 0}
+              Dim iCrc As Integer = Crc16(bResp, 7)
+              bResp(7) = CByte(iCrc And &HFF)
+              bResp(8) = CByte(iCrc >> 8)
+              If iReg = 21334 Then bResp(8) = CByte(bResp(8) Xor &HFF)
+              oStream.Write(bResp, 0, 9)
+            Loop
+          End Using
+        Catch ex As Exception
+        End Try
+      End Sub)
+    tServer.Start()
+    Try
+      Using oPoller As New TCPModbus.clsUCTCPModbus(oController)
+        Assert.True(WaitFor(Function() oController.FirmwareVerItem.Quality = 192))
+        Assert.Equal(2.5F, CSng(oController.FirmwareVerItem.ItemValue))
+        Assert.NotEqual(192, CInt(oController.FirmwareItem.Quality))
+        Assert.NotEqual(192, CInt(oController.HasHumidity.Quality))
+      End Using
+    Finally
+      oListener.Stop()
+    End Try
+  End Sub
+
+  Private Shared Function Crc16(ByVal bData() As Byte, ByVal iLen As Integer) As Integer
+    Dim iCrc As Integer = &HFFFF
+    For i As Integer = 0 To iLen - 1
+      iCrc = iCrc Xor bData(i)
+      For j As Integer = 1 To 8
+        iCrc = If((iCrc And 1) = 1, (iCrc >> 1) Xor &HA001, iCrc >> 1)
+      Next
+    Next
+    Return iCrc
+  End Function
+End Class
