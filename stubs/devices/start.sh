@@ -11,11 +11,11 @@
 # pty through the LD_PRELOAD library modemctl.so, built here with gcc. Run folder: $DEVICES_RUN.
 set -eu
 here=$(cd "$(dirname "$0")" && pwd)
-run=${DEVICES_RUN:-/tmp/stub-devices}
+run=${DEVICES_RUN:-/tmp/stub-devices-$(printf %s "$here" | cksum | cut -d" " -f1)}
 mkdir -p "$run"
 lib=$run/modemctl.so
 if [ ! -f "$lib" ] || [ "$here/modemctl.c" -nt "$lib" ]; then
-  gcc -shared -fPIC -O2 -o "$lib.tmp" "$here/modemctl.c" -ldl && mv "$lib.tmp" "$lib"
+  gcc -shared -fPIC -O2 -o "$lib.$$" "$here/modemctl.c" -ldl && mv "$lib.$$" "$lib"
 fi
 
 alive() { [ -f "$1" ] && kill -0 $(cat "$1") 2>/dev/null; }
