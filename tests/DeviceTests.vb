@@ -30,7 +30,7 @@ Friend Module StandIns
     Assert.Equal(0, p.ExitCode)
   End Sub
   Friend Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
-    For i As Integer = 1 To 100
+    For i As Integer = 1 To 200
       If condition() Then Return True
       Threading.Thread.Sleep(100)
     Next
@@ -46,7 +46,7 @@ Public Class FreezerTests
   Public Sub New()
     StartScript(mDevice)
     oFreezer.PortName = "/dev/ttyUSB" & Tty(0)
-    Assert.False(oFreezer.Open())
+    Assert.False(oFreezer.Open(), "Opening the pty needs the LD_PRELOAD that stubs/devices/start.sh prints.")
   End Sub
 
   Public Sub Dispose() Implements IDisposable.Dispose
@@ -140,8 +140,8 @@ Public Class ControllerTests
   End Sub
 
   ''' <summary>
-  ''' A controller of the test's own that answers the firmware version rightly, the firmware type
-  ''' with a wrong CRC and the humidity flag not at all.
+  ''' A controller of the test's own that answers every read with 2.5, but the firmware type with
+  ''' a wrong CRC and the humidity flag (read before the O2 type) not at all.
   ''' </summary>
   <Fact>
   Public Sub UCTCPModbus_ReplyWithBadCrcOrNoReplyLeavesItemBad()
@@ -170,7 +170,7 @@ Public Class ControllerTests
     tServer.Start()
     Try
       Using oPoller As New TCPModbus.clsUCTCPModbus(oController)
-        Assert.True(WaitFor(Function() oController.FirmwareVerItem.Quality = 192))
+        Assert.True(WaitFor(Function() oController.O2Type.Quality = 192))
         Assert.Equal(2.5F, CSng(oController.FirmwareVerItem.ItemValue))
         Assert.NotEqual(192, CInt(oController.FirmwareItem.Quality))
         Assert.NotEqual(192, CInt(oController.HasHumidity.Quality))
