@@ -1,7 +1,7 @@
 ' Stand-in for the OPC server toolkit on which 012's driver stands (GenericServer, ItemDef,
 ' OPCQuality, OPCAccess), which can't be had. Only the members that the driver calls, plus the
-' ItemChanged event through which a host sees the published values. The published item IDs are
-' registered as <ProgID>.items in the folder named by OPC_SERVER_FOLDER (default
+' ItemChanged event through which a host sees the published values change. The published item
+' IDs are registered as <ProgID>.items in the folder named by OPC_SERVER_FOLDER (default
 ' <temp>/opcservers), where 004's OPC client stand-in finds servers; the file is deleted when the
 ' server's process ends. The ProgID is the driver class's ProgId attribute, else its full name.
 Imports System.IO
@@ -11,18 +11,24 @@ Namespace NSSTSOPCServer
 
     Public Class GenericServer
 
-        ''' <summary>Published item IDs by handle.</summary>
-        Private ReadOnly mItems As New SortedDictionary(Of Integer, String)
+        ''' <summary>A published item: its ID, value and quality.</summary>
+        Private Class Item
+            Public Name As String
+            Public Value As Object
+            Public Quality As Integer
+        End Class
+
+        Private ReadOnly mItems As New SortedDictionary(Of Integer, Item)
         Private mRegistration As String
 
-        ''' <summary>Raised when an item is published and each time its value is set.</summary>
+        ''' <summary>Raised when an item is published and when its value or quality changes.</summary>
         Public Event ItemChanged(ByVal handle As Integer, ByVal name As String, ByVal value As Object, ByVal quality As Integer, ByVal time As DateTime)
 
         ''' <summary>Publishes an item under its dotted ID and registers the server's item IDs.</summary>
         Public Sub AddItem(ByVal handle As Integer, ByVal name As String, ByVal access As NSOPCItemsAndGroups.OPCAccess, _
                            ByVal value As Object, ByVal quality As Integer, ByVal time As DateTime, ByVal rate As Integer)
             SyncLock mItems
-                mItems(handle) = name
+                mItems(handle) = New Item With {.Name = name, .Value = value, .Quality = quality}
                 Register()
             End SyncLock
             RaiseEvent ItemChanged(handle, name, value, quality, time)
@@ -30,11 +36,14 @@ Namespace NSSTSOPCServer
 
         ''' <summary>Updates a published item's value, quality and time.</summary>
         Public Sub SetItemValue(ByVal handle As Integer, ByVal value As Object, ByVal quality As Integer, ByVal time As DateTime)
-            Dim name As String = Nothing
+            Dim published As Item = Nothing
             SyncLock mItems
-                If Not mItems.TryGetValue(handle, name) Then Return
+                If Not mItems.TryGetValue(handle, published) Then Return
+                If Object.Equals(published.Value, value) AndAlso published.Quality = quality Then Return
+                published.Value = value
+                published.Quality = quality
             End SyncLock
-            RaiseEvent ItemChanged(handle, name, value, quality, time)
+            RaiseEvent ItemChanged(handle, published.Name, value, quality, time)
         End Sub
 
         Private Sub Register()
@@ -46,7 +55,7 @@ Namespace NSSTSOPCServer
                 mRegistration = Path.Combine(folder, If(progId Is Nothing, Me.GetType().FullName, progId.Value) & ".items")
                 AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() File.Delete(mRegistration)
             End If
-            File.WriteAllLines(mRegistration, mItems.Values, New Text.UTF8Encoding(False))
+            File.WriteAllLines(mRegistration, mItems.Values.Select(Function(published) published.Name), New Text.UTF8Encoding(False))
         End Sub
     End Class
 
