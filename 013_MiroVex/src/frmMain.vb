@@ -1,0 +1,100 @@
+''' <summary>
+''' The main window: the devices of the configuration file in a list with ColIndex's columns, and
+''' buttons for what the dialogs offer: add a device (wizard), rename or edit the selected one
+''' (wizard at the name page), search a port for configured freezers, and save the file that 012's
+''' driver reads.
+''' </summary>
+Public Class frmMain
+
+    Private dList As New List(Of OpcDevice)
+    Private oXml As New ClassXml
+
+    Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        oXml.FileName = IO.Path.Combine(My.Application.Info.DirectoryPath, "FreezerOPC.xml")
+        oXml.ReadQuavovexXml(dList)
+        FillDeviceList()
+    End Sub
+
+    ''' <summary>
+    ''' One row a device, its index in dList as the row's Tag. The port lists follow: a serial
+    ''' device that is no shaker, incubator or universal controller is a freezer.
+    ''' </summary>
+    Private Sub FillDeviceList()
+        lvDevices.Items.Clear()
+        ULTFreezerPorts.Clear()
+        UCPorts.Clear()
+        For i As Integer = 0 To dList.Count - 1
+            Dim oDev As OpcDevice = dList(i)
+            Dim sDev As structDevice
+            sDev.Name = oDev.mName
+            sDev.Port = If(oDev.mPort <> "", oDev.mPort, oDev.mIPAddr)
+            sDev.Protocol = If(oDev.mType <> "", oDev.mType, oDev.mProtocol)
+            sDev.ID = oDev.mID
+            sDev.Status = ""
+            Dim sCols(ColIndex.Status) As String
+            sCols(ColIndex.Name) = sDev.Name
+            sCols(ColIndex.Port) = sDev.Port
+            sCols(ColIndex.Protocol) = sDev.Protocol
+            sCols(ColIndex.ID) = sDev.ID
+            sCols(ColIndex.Status) = sDev.Status
+            lvDevices.Items.Add(New ListViewItem(sCols) With {.Tag = i})
+            If oDev.mPort <> "" Then
+                If oDev.mType.StartsWith("UnivCtrlr") Then
+                    If Not UCPorts.Contains(oDev.mPort) Then UCPorts.Add(oDev.mPort)
+                ElseIf UCase(oDev.mType) <> "SHAKER" And UCase(oDev.mType) <> "CO2INCUBATOR" Then
+                    If Not ULTFreezerPorts.Contains(oDev.mPort) Then ULTFreezerPorts.Add(oDev.mPort)
+                End If
+            End If
+        Next
+    End Sub
+
+    Private Sub cmdAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAdd.Click
+        Dim frm As New frmWizard
+        frm.DeviceList1 = dList
+        frm.EditStep = 1
+        frm.ShowDialog(Me)
+        ' The wizard offers the search when it finds no unconfigured freezer.
+        Dim bSearch As Boolean = frm.Search
+        frm.Dispose()
+        FillDeviceList()
+        If bSearch Then cmdSearch.PerformClick()
+    End Sub
+
+    Private Sub cmdEdit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdEdit.Click
+        If lvDevices.SelectedItems.Count = 0 Then Exit Sub
+        Dim i As Integer = CInt(lvDevices.SelectedItems(0).Tag)
+        Dim frm As New frmWizard
+        frm.DeviceList1 = dList
+        frm.SelectedDevice = i
+        frm.Device = dList(i)
+        Select Case UCase(dList(i).mType)
+            Case "SHAKER"
+                frm.DevType = "EXCELLA"
+            Case "CO2INCUBATOR"
+                frm.DevType = "ZALRANO"
+            Case Else
+                frm.DevType = dList(i).mType
+        End Select
+        frm.EditStep = 4
+        frm.ShowDialog(Me)
+        frm.Dispose()
+        FillDeviceList()
+    End Sub
+
+    Private Sub cmdSearch_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSearch.Click
+        Dim frm As New frmSearch
+        frm.DeviceList = dList
+        frm.ComObject = New SybetraComm.U360
+        ' Freezers are added with echo on, as the wizard does.
+        frm.Echo = True
+        frm.ShowDialog(Me)
+        frm.Dispose()
+        FillDeviceList()
+    End Sub
+
+    Private Sub cmdSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSave.Click
+        oXml.WriteQuavovexXmlFile(dList)
+        FillDeviceList()
+    End Sub
+
+End Class
