@@ -102,7 +102,8 @@ Public Class frmWizard
                 Me.cmdBack.Enabled = True
                 Me.cmdNext.Visible = True
                 Me.cmdBack.Enabled = False
-                Me.cmdNext.Enabled = False
+                ' Next leads a freezer on to its loop names and units.
+                Me.cmdNext.Enabled = optFreezer.Checked
                 Me.cmdFinish.Enabled = True
                 Me.txtCtrlName.Text = mCtrlr.mName
         End Select
@@ -542,8 +543,8 @@ Public Class frmWizard
                         ' in cmdNext_Click. It maps each row back to its loop even though only
                         ' UnitFlag loops are shown. Example: loops 3, 4 and 5 appear as rows 0, 1
                         ' and 2.
-                        dList1(0).DevLoops(DataGridView1.Item(2, ii).Value).Name = DataGridView1.Item(0, ii).Value
-                        dList1(0).DevLoops(DataGridView1.Item(2, ii).Value).Units = DataGridView1.Item(1, ii).Value
+                        dList1(mSelDevice).DevLoops(DataGridView1.Item(2, ii).Value).Name = DataGridView1.Item(0, ii).Value
+                        dList1(mSelDevice).DevLoops(DataGridView1.Item(2, ii).Value).Units = DataGridView1.Item(1, ii).Value
                     Next
 
                 Case 6
