@@ -24,6 +24,7 @@ Public Class MiroVexTests
     Private ReadOnly mMessages As New List(Of String)
 
     Public Sub New()
+        Devices("stop", "freezer=30", "shaker=31", "incubator=32", "uc=1001")
         Devices("freezer=30:1/U360/echo,0/U360/echo,5/A1880/echo", "shaker=31", "incubator=32", "uc=1001")
         mFile = Path.Combine(Path.GetDirectoryName(GetType(MiroVex.ClassXml).Assembly.Location), "FreezerOPC.xml")
         File.Delete(mFile)

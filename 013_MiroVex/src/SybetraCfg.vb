@@ -45,15 +45,16 @@ Module SybetraCfg
             If oUC.O2Type.Quality = clsUCOPCItem.OPCQuality.GOOD Then Exit For
             Threading.Thread.Sleep(100)
         Next
-        oModbus.Dispose()
-        If oUC.FirmwareItem.Quality <> clsUCOPCItem.OPCQuality.GOOD OrElse oUC.FirmwareType = "none" Then
-            Return False
+        ' Read before the poller stops: it marks every item bad when it ends.
+        Dim bFound As Boolean = oUC.FirmwareItem.Quality = clsUCOPCItem.OPCQuality.GOOD AndAlso oUC.FirmwareType <> "none"
+        If bFound Then
+            Device.mFirmware = oUC.FirmwareType
+            Device.mHasAgit = CInt(oUC.HasAgitation.ItemValue)
+            Device.mHasRH = CInt(oUC.HasHumidity.ItemValue)
+            Device.mO2Type = CInt(oUC.O2Type.ItemValue)
         End If
-        Device.mFirmware = oUC.FirmwareType
-        Device.mHasAgit = CInt(oUC.HasAgitation.ItemValue)
-        Device.mHasRH = CInt(oUC.HasHumidity.ItemValue)
-        Device.mO2Type = CInt(oUC.O2Type.ItemValue)
-        Return True
+        oModbus.Dispose()
+        Return bFound
     End Function
 
     ''' <summary>

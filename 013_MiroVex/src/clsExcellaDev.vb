@@ -83,6 +83,9 @@ Public Class clsExcellaDev : Implements IDisposable
             ' Uses 19200 baud, 8 data bits, no parity and one stop bit. Any exception leaves
             ' moPort Nothing, and no thread is started.
             moPort = New SerialPort(mCommPort, 19200, Parity.None, 8, StopBits.One)
+            ' Mono's ReadExisting waits for data up to ReadTimeout; left infinite, the poll thread's
+            ' first read would wait for ever on a silent line.
+            moPort.ReadTimeout = 500
             moPort.Open()
             If moPort.IsOpen Then
                 'Start-up the communication thread

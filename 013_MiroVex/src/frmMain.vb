@@ -53,6 +53,8 @@ Public Class frmMain
         frm.DeviceList1 = dList
         frm.EditStep = 1
         frm.ShowDialog(Me)
+        ' Under Mono a message box inside a dialog leaves this window disabled when the dialog ends.
+        Me.Enabled = True
         ' The wizard offers the search when it finds no unconfigured freezer.
         Dim bSearch As Boolean = frm.Search
         frm.Dispose()
@@ -77,6 +79,8 @@ Public Class frmMain
         End Select
         frm.EditStep = 4
         frm.ShowDialog(Me)
+        ' Under Mono a message box inside a dialog leaves this window disabled when the dialog ends.
+        Me.Enabled = True
         frm.Dispose()
         FillDeviceList()
     End Sub
@@ -88,6 +92,8 @@ Public Class frmMain
         ' Freezers are added with echo on, as the wizard does.
         frm.Echo = True
         frm.ShowDialog(Me)
+        ' Under Mono a message box inside a dialog leaves this window disabled when the dialog ends.
+        Me.Enabled = True
         frm.Dispose()
         FillDeviceList()
     End Sub
