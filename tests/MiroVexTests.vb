@@ -179,6 +179,7 @@ Public Class MiroVexTests
         Dim back As New List(Of MiroVex.OpcDevice)
         Dim x As New MiroVex.ClassXml With {.FileName = mFile}
         x.ReadQuavovexXml(back)
+        Assert.Equal("Shaker 1,CO2Incubator 1,SFI_1", String.Join(",", back.Select(Function(d) d.mName)))
         ' Temp, CO2, Agit and RH: the stand-in has agitation and humidity, no O2.
         Assert.Equal("Temp,CO2,Agit,RH", String.Join(",", back(2).DevLoops.Select(Function(l) l.Name)))
     End Sub

@@ -48,13 +48,20 @@ Public Class frmMain
         Next
     End Sub
 
+    ''' <summary>
+    ''' Shows a dialog over this window. Under Mono a message box inside the dialog leaves this
+    ''' window disabled when the dialog ends.
+    ''' </summary>
+    Private Sub ShowOver(ByVal frm As Form)
+        frm.ShowDialog(Me)
+        Me.Enabled = True
+    End Sub
+
     Private Sub cmdAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAdd.Click
         Dim frm As New frmWizard
         frm.DeviceList1 = dList
         frm.EditStep = 1
-        frm.ShowDialog(Me)
-        ' Under Mono a message box inside a dialog leaves this window disabled when the dialog ends.
-        Me.Enabled = True
+        ShowOver(frm)
         ' The wizard offers the search when it finds no unconfigured freezer.
         Dim bSearch As Boolean = frm.Search
         frm.Dispose()
@@ -78,9 +85,7 @@ Public Class frmMain
                 frm.DevType = dList(i).mType
         End Select
         frm.EditStep = 4
-        frm.ShowDialog(Me)
-        ' Under Mono a message box inside a dialog leaves this window disabled when the dialog ends.
-        Me.Enabled = True
+        ShowOver(frm)
         frm.Dispose()
         FillDeviceList()
     End Sub
@@ -91,9 +96,7 @@ Public Class frmMain
         frm.ComObject = New SybetraComm.U360
         ' Freezers are added with echo on, as the wizard does.
         frm.Echo = True
-        frm.ShowDialog(Me)
-        ' Under Mono a message box inside a dialog leaves this window disabled when the dialog ends.
-        Me.Enabled = True
+        ShowOver(frm)
         frm.Dispose()
         FillDeviceList()
     End Sub
