@@ -14,12 +14,12 @@ Public Class SelLoopsFixture
     Implements IDisposable
 
     Private ReadOnly miPid As Integer
+    Private ReadOnly msRoot As String = Path.Combine(Path.GetTempPath(), "selloops-tests-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly msServerList As String = Path.Combine(Application.StartupPath, "QUAVOVEXServerList.txt")
 
     Public Sub New()
-        Dim sRoot As String = Path.Combine(Path.GetTempPath(), "selloops-tests-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Path.Combine(sRoot, "opc"))
-        Environment.SetEnvironmentVariable("OPC_SERVER_FOLDER", Path.Combine(sRoot, "opc"))
+        Directory.CreateDirectory(Path.Combine(msRoot, "opc"))
+        Environment.SetEnvironmentVariable("OPC_SERVER_FOLDER", Path.Combine(msRoot, "opc"))
         Register("Quavovex.ULTFreezer.1", "Frz1.Temp.PV", "Frz1.Temp.SP", "Frz1.Temp.OU", "Frz1.Temp.Mode", "Frz1.Temp.Units", "Frz1.Temp.Shutdown",
                  "Frz1.Door.PV", "Frz1.Door.Units", "Frz1.Firmware", "Frz2.Temp.PV", "Frz2.Temp.SP", "Frz2.Temp.Units")
         Register("Acme.OPC.1", "Dev1.Temp.PV", "Dev1.Temp.SP", "Dev1.Speed")
@@ -34,7 +34,7 @@ Public Class SelLoopsFixture
         Dim oInfo As New ProcessStartInfo("bash", """" & Path.Combine(sDir, "stubs", "sqlserver", "start.sh") & """ 14341 SQLEXPRESS")
         oInfo.UseShellExecute = False
         oInfo.RedirectStandardOutput = True
-        oInfo.EnvironmentVariables("SQLSTANDIN_DATA") = Path.Combine(sRoot, "data")
+        oInfo.EnvironmentVariables("SQLSTANDIN_DATA") = Path.Combine(msRoot, "data")
         oInfo.EnvironmentVariables("SQLSTANDIN_BROWSER_PORT") = "0"
         Using oProcess As Process = Process.Start(oInfo)
             Dim oStarted As Match = Regex.Match(oProcess.StandardOutput.ReadToEnd(), "pid (\d+)")
@@ -53,6 +53,7 @@ Public Class SelLoopsFixture
     Public Sub Dispose() Implements IDisposable.Dispose
         If miPid > 0 Then Process.GetProcessById(miPid).Kill()
         File.Delete(msServerList)
+        Directory.Delete(msRoot, True)
     End Sub
 End Class
 
