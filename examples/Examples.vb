@@ -3,6 +3,7 @@
 '''   Examples.exe freezer PORT ADDRESS [echo]  002 through U360: firmware, temperature, setpoint
 '''   Examples.exe incubator PORT          006: readings, then a temperature setpoint
 '''   Examples.exe uc CONFIG DEVICEID [LOOP.ITEM VALUE]  009 reads the config, 007 writes, polls
+'''   Examples.exe uctcp CONFIG            005 reads a config of the IPADDR form: controllers, loops, items
 ''' </summary>
 Module Examples
   Function Main(ByVal args() As String) As Integer
@@ -43,6 +44,21 @@ Module Examples
           Next
         Next
         oPoller.Dispose()
+        Return 0
+      Case "uctcp"
+        Dim oTCPReader As New UCTCPConfigRdr.clsCfgRdr(args(1))
+        If Not oTCPReader.ReadCfgFile() Then
+          Console.WriteLine("Can't read {0}", args(1))
+          Return 1
+        End If
+        For Each oUC As UCTCPConfigRdr.clsUnivController In oTCPReader.UControllers.Values
+          Console.WriteLine("{0}: id {1}, Modbus id {2}, {3}:{4}", oUC.ControllerName, oUC.ControllerID, oUC.ModbusID, oUC.IPAddress, oUC.TCPPort)
+          For Each oLoop As UCTCPConfigRdr.clsUCLoop In oUC.Loops.Values
+            For Each oItem As UCTCPConfigRdr.clsUCOPCItem In oLoop.UCItems.Values
+              Console.WriteLine("  {0}.{1}: register {2}, {3} {4}, writeable {5}", oLoop.LoopName, oItem.Name, oItem.BaseRegister, oItem.NumRegisters, oItem.DataType, oItem.Writeable)
+            Next
+          Next
+        Next
         Return 0
     End Select
     Return 2
