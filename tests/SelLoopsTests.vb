@@ -139,13 +139,16 @@ Public Class SelLoopsTests
         Dim oForm As Form = Open("Recipe", "Edit")
         AddController(oForm, "Frz1")
         Dim dgv As DataGridView = Ctl(Of DataGridView)(oForm, "dgvLoops")
-        EditCell(dgv, "AliasName", "Chamber")
-        EditCell(dgv, "InitialSetpoint", "-80.5")
-        EditCell(dgv, "InitialSetpoint", "cold")
+        EditCell(dgv, 1, "AliasName", "Chamber", "Return")
+        EditCell(dgv, 0, "InitialSetpoint", "-80.5", "Tab")
+        EditCell(dgv, 0, "InitialSetpoint", "cold", "Tab")
         Assert.Contains("numeric", moMessages.Single())
-        Dim oLoop As DataRow = Rows("Edit", "Loops").First()
-        Assert.Equal("Chamber", oLoop("AliasName"))
-        Assert.Equal(-80.5F, CSng(oLoop("InitialSetpoint")))
+        Dim oLoops As DataRow() = Rows("Edit", "Loops")
+        Assert.Equal("Chamber", oLoops(1)("AliasName"))
+        Assert.Equal(-80.5F, CSng(oLoops(0)("InitialSetpoint")))
+        Assert.True(CBool(oLoops(0)("LoopShutdownable")))
+        Assert.True(oForm.Visible)
+        Assert.Equal(2, GridRows(oForm).Count)
         oForm.Close()
     End Sub
 
@@ -180,6 +183,7 @@ Public Class SelLoopsTests
         Dim oAll As New DataTable
         moDB.GetDb(True, oAll, "RunRemove", "Loops")
         Assert.Equal({True, False}, oAll.Rows.Cast(Of DataRow).Select(Function(r) CBool(r("InActive"))))
+        Assert.Equal({True, False}, oAll.Rows.Cast(Of DataRow).Select(Function(r) CBool(r("LoopShutdownable"))))
         Assert.Equal({"Loops Table Changed", "Deactivate Loop", "Loops Table Changed"}, oNotices.Select(Function(n) n.Message))
         Assert.Equal(CSng(oAll.Rows(0)("LoopID")), oNotices(1).X)
         Assert.Equal("RunRemove", oNotices(1).BatchName)
@@ -252,6 +256,15 @@ Public Class SelLoopsTests
         Assert.Equal({"Temp_Frz2", "Door_Frz1"}, oLoops.Select(Function(r) r("AliasName")))
     End Sub
 
+    <Fact>
+    Public Sub AssignEquipment_RecipeInUseClosesAfterItsMessage()
+        Dim oForm As Form = Example.OpenDialog("AsgnEq", "InUse")
+        Execute("RecipeDatabase", "UPDATE Recipe SET UsedInBatch = 1 WHERE RecipeName = @p", "InUse")
+        oForm.Show()
+        Pump(Function() oForm.IsDisposed)
+        Assert.Equal({"Equipment cannot be re-assigned for a setup that is in use."}, moMessages)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         moAnswer.Dispose()
     End Sub
@@ -318,11 +331,24 @@ Public Class SelLoopsTests
         Return True
     End Function
 
-    Private Shared Sub EditCell(ByVal dgv As DataGridView, ByVal Column As String, ByVal Text As String)
-        dgv.CurrentCell = dgv.Rows(0).Cells(Column)
-        dgv.BeginEdit(True)
-        dgv.EditingControl.Text = Text
-        dgv.EndEdit()
+    ''' <summary>
+    ''' Clicks the cell, types the text and commits it with the key, on the display as a user does,
+    ''' until the edit ends or a message answers it. DoEvents leaves out the key preprocessing that
+    ''' takes Enter and Tab, so a message loop runs meanwhile.
+    ''' </summary>
+    Private Sub EditCell(ByVal dgv As DataGridView, ByVal Row As Integer, ByVal Column As String, ByVal Text As String, ByVal Key As String)
+        Dim oCell As Drawing.Rectangle = dgv.GetCellDisplayRectangle(dgv.Columns(Column).Index, Row, False)
+        Dim oPoint As Drawing.Point = dgv.PointToScreen(oCell.Location + New Drawing.Size(oCell.Width \ 2, oCell.Height \ 2))
+        Process.Start("xdotool", String.Format("mousemove {0} {1} click 1 type -- {2}", oPoint.X, oPoint.Y, Text)).WaitForExit()
+        Pump(Function() dgv.IsCurrentCellInEditMode AndAlso dgv.EditingControl.Text = Text)
+        Process.Start("xdotool", "key " & Key).WaitForExit()
+        Dim iMessages As Integer = moMessages.Count
+        Dim oWatch As Stopwatch = Stopwatch.StartNew()
+        Dim oLoop As New ApplicationContext
+        Using oTick As New Timer With {.Interval = 20, .Enabled = True}
+            AddHandler oTick.Tick, Sub() If Not dgv.IsCurrentCellInEditMode OrElse moMessages.Count > iMessages OrElse oWatch.ElapsedMilliseconds > 15000 Then oLoop.ExitThread()
+            Application.Run(oLoop)
+        End Using
         Application.DoEvents()
     End Sub
 

@@ -24,7 +24,7 @@ Public Module Example
                 Execute(Name, Schema("RunDatabase"))
                 Execute(Name, "INSERT INTO EFT (StartTime) VALUES (@p)", Now)
             End If
-            Return Placed(New frmSelLoops(Name, "Batch"))
+            Return New frmSelLoops(Name, "Batch")
         End If
         Dim arlRecipes As New ArrayList
         Dim bFound As Boolean = False
@@ -34,18 +34,8 @@ Public Module Example
             If oRecipe.RecipeName = Name Then bFound = True
         Next
         If Not bFound Then Execute("RecipeDatabase", "INSERT INTO Recipe (RecipeName) VALUES (@p)", Name)
-        If Kind = "AsgnEq" Then Return Placed(New frmAsgnEq(Name, "Recipe", Nothing))
-        Return Placed(New frmSelLoops(Name, "Recipe"))
-    End Function
-
-    ''' <summary>
-    ''' Mono scales a form's controls once more after the form's Resize handler has placed its
-    ''' buttons (AutoScaleMode Font, with fonts wider than on Windows), which puts the close
-    ''' button out of sight; one more resize, once shown, places them again.
-    ''' </summary>
-    Private Function Placed(ByVal oForm As Form) As Form
-        AddHandler oForm.Shown, Sub() oForm.Width += 1
-        Return oForm
+        If Kind = "AsgnEq" Then Return New frmAsgnEq(Name, "Recipe", Nothing)
+        Return New frmSelLoops(Name, "Recipe")
     End Function
 
     ''' <summary>

@@ -81,6 +81,7 @@ Public Class frmAsgnEq
             If GetRecipeInUse() Then
                 MsgBox("Equipment cannot be re-assigned for a setup that is in use.")
                 Me.Close()
+                Return
             End If
         End If
         FillLoopsGrid()
@@ -88,7 +89,7 @@ Public Class frmAsgnEq
         Me.Refresh()
     End Sub
 
-    Private Sub frmAsgnEq_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
+    Private Sub frmAsgnEq_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize, Me.Shown
         btnClose.Left = Me.Width - 150
         btnClose.Top = Me.Height - 55
     End Sub

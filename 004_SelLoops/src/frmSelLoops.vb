@@ -1626,6 +1626,8 @@ Public Class frmSelLoops
                 s97Lp.OPCServerTagPV = CStr(dgRow.Cells("OPCServerTagIDPV").Value)
                 s97Lp.OPCServerTagSP = CStr(dgRow.Cells("OPCServerTagIDSP").Value)
                 s97Lp.OPCServerTagUNITS = CStr(dgRow.Cells("OPCServerTagIDUNITS").Value)
+                s97Lp.LoopShutdownable = CBool(dgRow.Cells("LoopShutdownable").Value)
+                s97Lp.LoopShutdown = CBool(dgRow.Cells("LoopShutdown").Value)
                 s97Lp.InActive = True
 
                 'Make loop Inactive instead of deleting
@@ -1664,8 +1666,8 @@ Public Class frmSelLoops
 
     ''' <summary>
     ''' Writes every column of the row back and sets InActive False, so editing an alias also marks
-    ''' the loop active. The parent gets "Loops Table Edit". The grid is rebuilt afterwards, which
-    ''' resets the current cell.
+    ''' the loop active. The parent gets "Loops Table Edit". The grid is rebuilt once it has finished
+    ''' with the key or click that committed the edit, which resets the current cell.
     ''' </summary>
     Private Sub UpdateEditsRow(ByVal Index As Integer)
         ' Note: you should check if the field got changed by the user to keep 
@@ -1689,6 +1691,8 @@ Public Class frmSelLoops
             s97Lp.OPCServerTagPV = dgvLoops("OPCServerTagIDPV", Index).Value
             s97Lp.OPCServerTagSP = dgvLoops("OPCServerTagIDSP", Index).Value
             s97Lp.OPCServerTagUNITS = dgvLoops("OPCServerTagIDUNITS", Index).Value
+            s97Lp.LoopShutdownable = dgvLoops("LoopShutdownable", Index).Value
+            s97Lp.LoopShutdown = dgvLoops("LoopShutdown", Index).Value
             s97Lp.InActive = False
 
             Try
@@ -1707,7 +1711,7 @@ Public Class frmSelLoops
         Catch ex As Exception
             If Not moErrLog Is Nothing Then moErrLog.LogEvent(LogType.Error, LogTargets.EventLog, "Error in frmSelLoop.UpdateEditRow - " & ex.ToString)
         End Try
-        RefreshloopsGrid()
+        BeginInvoke(New MethodInvoker(AddressOf RefreshloopsGrid))
     End Sub
 
     Private Sub txtLpName_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles txtLpName.DragDrop
@@ -1997,7 +2001,7 @@ Public Class frmSelLoops
     ''' Buttons are laid out right to left from btnCls, 20 px apart, with 60 px before btnAsEq. For
     ''' example, a Width of 804 puts btnCls at 654, btnPrt at 563, btnCpy at 475 and btnAsEq at 296.
     ''' </summary>
-    Private Sub frmSelLoops_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
+    Private Sub frmSelLoops_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize, Me.Shown
         Me.pnlStatus.Left = 0
         Me.pnlStatus.Width = Me.ClientRectangle.Width
         btnCls.Left = Me.Width - 150
@@ -2052,6 +2056,8 @@ Public Class frmSelLoops
                     s97Lp.OPCServerTagPV = CStr(oRow.Cells("OPCServerTagIDPV").Value)
                     s97Lp.OPCServerTagSP = CStr(oRow.Cells("OPCServerTagIDSP").Value)
                     s97Lp.OPCServerTagUNITS = CStr(oRow.Cells("OPCServerTagIDUNITS").Value)
+                    s97Lp.LoopShutdownable = CBool(oRow.Cells("LoopShutdownable").Value)
+                    s97Lp.LoopShutdown = CBool(oRow.Cells("LoopShutdown").Value)
                     s97Lp.InActive = True
 
                     'Make loop Inactive instead of deleting
