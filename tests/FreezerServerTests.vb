@@ -28,7 +28,7 @@ Public Class FreezerServerTests
     End Sub
 
     ''' <summary>Starts the host; WaitFor waits up to 20 s for a line of its output holding text.</summary>
-    Private Shared Function StartHost(ByRef WaitFor As Func(Of String, Boolean)) As Process
+    Friend Shared Function StartHost(ByRef WaitFor As Func(Of String, Boolean)) As Process
         Dim lines As New List(Of String)
         Dim host As Process = Run("mono", Path.Combine(Folder, "FreezerHost.exe"))
         AddHandler host.OutputDataReceived, Sub(sender, e)

@@ -20,19 +20,22 @@ Public Class MiroVexTests
     Private Const SHAKER As String = "/dev/ttyUSB31"
     Private Const INCUBATOR As String = "/dev/ttyUSB32"
     Private ReadOnly mFile As String
+    ''' <summary>The file of each kind of device, FreezerOPC.xml last.</summary>
+    Private ReadOnly mFiles() As String
     Private mMain As Form
     Private ReadOnly mMessages As New List(Of String)
 
     Public Sub New()
         Devices("stop", "freezer=30", "shaker=31", "incubator=32", "uc=1001")
-        Devices("freezer=30:1/U360/echo,0/U360/echo,5/A1880/echo", "shaker=31", "incubator=32", "uc=1001")
+        Devices("freezer=30:1/U360/echo,0/U360/echo,5/A1880/echo", "shaker=31", "incubator=32", "uc=1001:S41i/1/1/0")
         mFile = Path.Combine(Path.GetDirectoryName(GetType(MiroVex.ClassXml).Assembly.Location), "FreezerOPC.xml")
-        File.Delete(mFile)
+        mFiles = {"Shaker", "CO2Incubator", "UnivCtrlrTCP", "Freezer"}.Select(Function(k) Path.Combine(Path.GetDirectoryName(mFile), k & "OPC.xml")).ToArray()
+        Array.ForEach(mFiles, AddressOf File.Delete)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If mMain IsNot Nothing Then mMain.Dispose()
-        File.Delete(mFile)
+        Array.ForEach(mFiles, AddressOf File.Delete)
         Devices("stop", "freezer=30", "shaker=31", "incubator=32", "uc=1001")
     End Sub
 
@@ -151,37 +154,44 @@ Public Class MiroVexTests
     End Sub
 
     <Fact>
-    Public Sub AddShakerIncubatorAndController_EachJoinsTheList()
-        Dim list As ListView = Start()
-        ' The controller's firmware type is set to S41i (1), whose loops follow its flags.
-        Dim uc As New UCConfigRdr.clsUnivController("UC", 1) With {.IPAddress = "127.0.0.1", .TCPPort = 1001}
-        uc.AddOPCLoop("Fw")
-        uc.GetLoopByName("Fw").AddUCItem("Type")
-        With uc.GetLoopByName("Fw").GetUCItem("Type")
-            .BaseRegister = 21334 : .NumRegisters = 2 : .DataType = "FLOAT" : .UpdateRate = 1
-        End With
-        Using poller As New TCPModbus.clsUCTCPModbus(uc)
-            poller.WriteUCItem("Fw.Type", 1.0F)
-            Threading.Thread.Sleep(1500)
-        End Using
+    Public Sub AddShakerIncubatorAndController_EachKeepsItsKindAndAddressAfterSaveAndStart()
+        Dim list As ListView = Start(Freezer("Freezer 1", "1"))
+        Dim addController As Func(Of Boolean) = OnForm("frmWizard", Sub(f)
+                                                                        Ctl(Of RadioButton)(f, "optTCP").Checked = True
+                                                                        Ctl(Of Button)(f, "cmdNext").PerformClick()
+                                                                        Ctl(Of TextBox)(f, "txtIPAddr").Text = "127.0.0.1"
+                                                                        Click(f, "cmdFinish")
+                                                                    End Sub)
         Press("cmdAdd", Choose("optExcella", SHAKER))
         Press("cmdAdd", Choose("optDalnoVan", INCUBATOR))
-        Press("cmdAdd", OnForm("frmWizard", Sub(f)
-                                                Ctl(Of RadioButton)(f, "optTCP").Checked = True
-                                                Ctl(Of Button)(f, "cmdNext").PerformClick()
-                                                Ctl(Of TextBox)(f, "txtIPAddr").Text = "127.0.0.1"
-                                                Click(f, "cmdFinish")
-                                            End Sub))
-        Assert.Equal("Shaker 1|" & SHAKER & "|Shaker|1|", Row(list, 0))
-        Assert.Equal("CO2Incubator 1|" & INCUBATOR & "|CO2Incubator|1|", Row(list, 1))
-        Assert.Equal("SFI_1|127.0.0.1|UnivCtrlrTCP|1|", Row(list, 2))
+        Press("cmdAdd", addController)
+        Dim rows As String() = {"Freezer 1|" & FREEZERS & "||1|", "Shaker 1|" & SHAKER & "|Shaker|1|", "CO2Incubator 1|" & INCUBATOR & "|CO2Incubator|1|", "SFI_1|127.0.0.1|UnivCtrlrTCP|1|"}
+        Assert.Equal(rows, Enumerable.Range(0, list.Items.Count).Select(Function(i) Row(list, i)))
         Ctl(Of Button)(mMain, "cmdSave").PerformClick()
+        mMain.Dispose()
+        list = Start()
+        Assert.Equal(rows, Enumerable.Range(0, list.Items.Count).Select(Function(i) Row(list, i)))
+        ' A controller at that address is in the list: Finish leaves the wizard open.
+        Press("cmdAdd", addController, OnForm("frmWizard", Sub(f) Click(f, "cmdCancel")))
+        Assert.Equal(4, list.Items.Count)
+        Dim ini As New INIXMLReader.INIReader(mFile)
+        Assert.Equal({"Dev1", "none"}, {ini.GetXMLSection("DEVICELIST", "1"), ini.GetXMLSection("DEVICELIST", "2")})
+        ' Temp, CO2, Agit and RH: the stand-in is an S41i with agitation and humidity, no O2.
         Dim back As New List(Of MiroVex.OpcDevice)
-        Dim x As New MiroVex.ClassXml With {.FileName = mFile}
+        Dim x As New MiroVex.ClassXml With {.FileName = mFiles(2)}
         x.ReadQuavovexXml(back)
-        Assert.Equal("Shaker 1,CO2Incubator 1,SFI_1", String.Join(",", back.Select(Function(d) d.mName)))
-        ' Temp, CO2, Agit and RH: the stand-in has agitation and humidity, no O2.
-        Assert.Equal("Temp,CO2,Agit,RH", String.Join(",", back(2).DevLoops.Select(Function(l) l.Name)))
+        Assert.Equal("Temp,CO2,Agit,RH", String.Join(",", back.Single().DevLoops.Select(Function(l) l.Name)))
+        ' 012's driver starts on a copy of FreezerOPC.xml beside its host.
+        Dim copy As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FreezerOPC.xml")
+        File.Copy(mFile, copy, True)
+        Dim waitFor As Func(Of String, Boolean) = Nothing
+        Using host As Process = FreezerServerTests.StartHost(waitFor)
+            Dim started As Boolean = waitFor("Start: 0")
+            host.StandardInput.WriteLine()
+            If Not host.WaitForExit(10000) Then host.Kill()
+            File.Delete(copy)
+            Assert.True(started)
+        End Using
     End Sub
 
     <Fact>
@@ -218,11 +228,17 @@ Public Class MiroVexTests
                                                      g.Item(1, 0).Value = "F"
                                                      Click(f, "cmdFinish")
                                                  End Sub
+        Dim backTo As Integer = -1
         Press("cmdEdit", OnForm("frmWizard", Sub(f)
                                                  Ctl(Of TextBox)(f, "txtCtrlName").Text = "Cold"
                                                  Ctl(Of Button)(f, "cmdNext").PerformClick()
+                                                 ' Back from the loop grid to the name page, then on to the grid again.
+                                                 Ctl(Of Button)(f, "cmdBack").PerformClick()
+                                                 backTo = Ctl(Of TabControl)(f, "TabControl1").SelectedIndex
+                                                 Ctl(Of Button)(f, "cmdNext").PerformClick()
                                                  setGrid(f, "Chamber10c")
                                              End Sub), Answer(DialogResult.OK), OnForm("frmWizard", Sub(f) setGrid(f, "Chamber")))
+        Assert.Equal(3, backTo)
         Assert.Equal("Loop name cannot exceed 9 characters.", mMessages(0))
         Assert.Equal("Cold", list.Items(1).Text)
         Ctl(Of Button)(mMain, "cmdSave").PerformClick()

@@ -73,11 +73,9 @@ Public Class ClassXml
             Exit Sub
         End If
 
-        ' i is the index of the device just added, so starting at -1 makes the first increment
-        ' land on 0.
-        If dList.Count = 0 Then
-            i = -1
-        End If
+        ' i is the index of the device just added, so starting before the first new entry makes
+        ' the first increment land on it.
+        i = dList.Count - 1
 
         Try
 
@@ -97,6 +95,7 @@ Public Class ClassXml
                     dList(i).mID = IniReader.GetXMLSection(lText, "id")
                     dList(i).mPort = IniReader.GetXMLSection(lText, "port")
                     dList(i).mBaudRate = IniReader.GetXMLSection(lText, "baud")
+                    dList(i).mIPAddr = IniReader.GetXMLSection(lText, "ipaddr")
                     ' A missing or non-boolean echo value falls back to False instead of ending
                     ' the whole read.
                     Try
@@ -292,6 +291,8 @@ Public Class ClassXml
             AddXMLItem(writer, "name", Device.mName)
             AddXMLItem(writer, "id", Device.mID)
             AddXMLItem(writer, "port", Device.mPort)
+            ' A controller on TCP has no port but an IP address.
+            If Device.mIPAddr <> "" Then AddXMLItem(writer, "ipaddr", Device.mIPAddr)
             ' Changed so that the baudrat for all devices is fixed
             AddXMLItem(writer, "baud", "9600")
             AddXMLItem(writer, "echo", CStr(Device.mEcho))

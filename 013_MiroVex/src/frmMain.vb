@@ -1,17 +1,37 @@
 ''' <summary>
-''' The main window: the devices of the configuration file in a list with ColIndex's columns, and
+''' The main window: the devices of the configuration files in a list with ColIndex's columns, and
 ''' buttons for what the dialogs offer: add a device (wizard), rename or edit the selected one
-''' (wizard at the name page), search a port for configured freezers, and save the file that 012's
-''' driver reads.
+''' (wizard at the name page), search a port for configured freezers, and save the files.
 ''' </summary>
 Public Class frmMain
 
     Private dList As New List(Of OpcDevice)
-    Private oXml As New ClassXml
+    ''' <summary>
+    ''' The kinds of device (the wizard's mType) that each have a file of their own beside
+    ''' FreezerOPC.xml, the file of the freezers that 012's driver reads; ClassXml's Mode is the kind.
+    ''' </summary>
+    Private ReadOnly mKinds() As String = {"", "Shaker", "CO2Incubator", "UnivCtrlrTCP"}
+
+    Private Function KindXml(ByVal Kind As String) As ClassXml
+        Return New ClassXml With {.FileName = IO.Path.Combine(My.Application.Info.DirectoryPath, If(Kind = "", "Freezer", Kind) & "OPC.xml"), .Mode = Kind}
+    End Function
+
+    ''' <summary>
+    ''' Freezers, and any device of a kind without a file of its own, go to FreezerOPC.xml.
+    ''' </summary>
+    Private Function KindOf(ByVal oDev As OpcDevice) As String
+        Return If(Array.IndexOf(mKinds, oDev.mType) > 0, oDev.mType, "")
+    End Function
 
     Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        oXml.FileName = IO.Path.Combine(My.Application.Info.DirectoryPath, "FreezerOPC.xml")
-        oXml.ReadQuavovexXml(dList)
+        For Each sKind As String In mKinds
+            Dim iFirst As Integer = dList.Count
+            KindXml(sKind).ReadQuavovexXml(dList)
+            ' Each device read back has its file's Mode, its kind, as mProtocol.
+            For i As Integer = iFirst To dList.Count - 1
+                dList(i).mType = dList(i).mProtocol
+            Next
+        Next
         FillDeviceList()
     End Sub
 
@@ -102,7 +122,9 @@ Public Class frmMain
     End Sub
 
     Private Sub cmdSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSave.Click
-        oXml.WriteQuavovexXmlFile(dList)
+        For Each sKind As String In mKinds
+            KindXml(sKind).WriteQuavovexXmlFile(dList.FindAll(Function(d) KindOf(d) = sKind))
+        Next
         FillDeviceList()
     End Sub
 

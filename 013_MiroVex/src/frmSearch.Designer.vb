@@ -215,7 +215,6 @@ Partial Class frmSearch
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.BackColor = System.Drawing.Color.White
         Me.ClientSize = New System.Drawing.Size(452, 269)
-        Me.ControlBox = False
         Me.Controls.Add(Me.TabControl1)
         Me.Controls.Add(Me.cmdClose)
         Me.Controls.Add(Me.cmdSearch)

@@ -93,6 +93,8 @@ Public Class frmSearch
         Dim CommPort As String
         mModName = System.Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name
         mProcName = System.Reflection.MethodInfo.GetCurrentMethod.Name
+        ' Set once the window exists, as in frmWizard.
+        Me.ControlBox = False
         For Each CommPort In My.Computer.Ports.SerialPortNames
             Try
                 Dim ser As System.IO.Ports.SerialPort = New System.IO.Ports.SerialPort()

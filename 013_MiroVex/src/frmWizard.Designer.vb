@@ -263,7 +263,6 @@ Partial Class frmWizard
         '
         'Label8
         '
-        Me.Label8.AutoSize = True
         Me.Label8.Font = New System.Drawing.Font("Microsoft Sans Serif", 9.75!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.Label8.Location = New System.Drawing.Point(6, 12)
         Me.Label8.MaximumSize = New System.Drawing.Size(360, 100)
@@ -591,7 +590,6 @@ Partial Class frmWizard
         '
         Me.BackColor = System.Drawing.Color.White
         Me.ClientSize = New System.Drawing.Size(466, 280)
-        Me.ControlBox = False
         Me.Controls.Add(Me.TabControl1)
         Me.Controls.Add(Me.cmdCancel)
         Me.Controls.Add(Me.cmdBack)

@@ -64,6 +64,9 @@ Public Class frmWizard
 
         mModName = Reflection.MethodInfo.GetCurrentMethod.DeclaringType.Name
         mProcName = Reflection.MethodInfo.GetCurrentMethod.Name
+        ' Set once the window exists: Mono sizes a window made without a control box as if it had
+        ' no title bar, and takes the title bar from its client area.
+        Me.ControlBox = False
 
         ' With no device reference, the form hides at once and does nothing.
         If mCtrlr Is Nothing Then       'this should not happen
@@ -295,6 +298,8 @@ Public Class frmWizard
                         Me.cmdCancel.Focus()
                         Dim iRowCount As Integer
                         iRowCount = 0
+                        ' Back from the grid leaves its rows; they are filled again here.
+                        DataGridView1.Rows.Clear()
                         ' Only loops with UnitFlag set get a row, so iRowCount and ii differ once
                         ' a loop is skipped.
                         For ii As Integer = 0 To dList1(mSelDevice).DevLoops.Count - 1
@@ -646,7 +651,7 @@ Public Class frmWizard
                     Me.cmdFinish.Enabled = False
                     mEditStep = 2
 
-                Case (3)
+                Case (4)
 
                     Me.cmdNext.Text = "Next"
                     Me.cmdNext.Enabled = True

@@ -4,7 +4,8 @@
 #   freezer=N[:UNITS]  freezers on /dev/ttyUSBN (UNITS as in freezer.py)
 #   incubator=N        CO2 incubator on /dev/ttyUSBN
 #   shaker=N[:FLAGS]   shaker on /dev/ttyUSBN (FLAGS as in shaker.py)
-#   uc=PORT[:CONFIG]   universal controller on TCP 127.0.0.1:PORT (CONFIG: a UC config file)
+#   uc=PORT[:CONFIG][:FIRMWARE]  universal controller on TCP 127.0.0.1:PORT (CONFIG: a UC config
+#                      file; FIRMWARE as in uc.py, e.g. S41i/1/1/2)
 #   stop [ARGS]        stops the stand-ins named by ARGS (all of this run folder without ARGS)
 # A stand-in already running on that link or port is left as it is. Each serial stand-in is a socat
 # pty pair, one end linked as /dev/ttyUSBN, the stand-in on the other; Mono's SerialPort opens the
@@ -66,7 +67,7 @@ for arg in "$@"; do
       else start_serial "$kind" "$where" "$extra"; fi ;;
     uc)
       if [ -n "$stopping" ]; then stop_one "$run/tcp$where.pid"
-      else start_uc "$where" "$extra"; fi ;;
+      else start_uc "$where" "${extra//:/ }"; fi ;;
     *) echo "start.sh: unknown stand-in $arg" >&2; exit 2 ;;
   esac
 done

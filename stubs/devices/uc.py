@@ -1,9 +1,10 @@
 """Stand-in for a universal controller (UC) reached over TCP on 127.0.0.1, answering 007's
 clsUCTCPModbus: Modbus RTU frames (no MBAP header), read holding registers (3) and write multiple
 registers (16), CRC-16/MODBUS. It holds the fixed registers of 009's clsUnivController (firmware
-type 10 "CO170R", version 2.5, agitation 1, humidity 1, O2 type 0) and the registers of the items
-of a UC config file, for each MODBUSID there. A register not held answers exception 2.
-Usage: uc.py PORT [CONFIG]. An item named PV moves half way to its loop's SP at each read."""
+type, version 2.5, has agitation, has humidity, O2 type; by default CO170R/1/1/0) and the registers
+of the items of a UC config file, for each MODBUSID there. A register not held answers exception 2.
+Usage: uc.py PORT [CONFIG] [FIRMWARE[/AGIT/RH/O2]], FIRMWARE one of S41i, CO170R, CO170S (an S41i's
+loops follow the three flags). An item named PV moves half way to its loop's SP at each read."""
 import os
 import socket
 import struct
@@ -11,7 +12,14 @@ import sys
 import threading
 import xml.etree.ElementTree as ET
 
-FIXED = {21334: 10.0, 21330: 2.5, 12650: 1.0, 10270: 1.0, 11480: 0.0}
+FIRMWARE = {"S41i": 1.0, "CO170R": 10.0, "CO170S": 20.0}
+
+
+def fixed(spec="CO170R"):
+    """The fixed registers of FIRMWARE[/AGIT/RH/O2]; flags left out are 1, 1, 0."""
+    name, *flags = spec.split("/")
+    agit, rh, o2 = [float(f) for f in flags] + [1.0, 1.0, 0.0][len(flags):]
+    return {21334: FIRMWARE[name], 21330: 2.5, 12650: agit, 10270: rh, 11480: o2}
 
 
 def crc16(data):
@@ -24,10 +32,10 @@ def crc16(data):
 
 
 class Controller:
-    def __init__(self):
+    def __init__(self, registers):
         self.regs = {}
         self.follow = {}  # PV base register -> SP base register
-        for reg, value in FIXED.items():
+        for reg, value in registers.items():
             self.regs[reg], self.regs[reg + 1] = struct.unpack(">HH", struct.pack(">f", value))
 
     def add_loop(self, loop):
@@ -61,15 +69,15 @@ class Controller:
         return frame[1:6]
 
 
-def load(config):
+def load(config, registers):
     controllers, unit = {}, None
     root = ET.parse(config).getroot() if config else ET.Element("DEVICE_CONFIG")
     for element in root.iter():
         if element.tag == "DEVITEM":
-            unit = controllers.setdefault(int(element.get("MODBUSID", "1")), Controller())
+            unit = controllers.setdefault(int(element.get("MODBUSID", "1")), Controller(registers))
         elif element.tag == "OPCLoop":
-            (unit or controllers.setdefault(1, Controller())).add_loop(element)
-    return controllers or {1: Controller()}
+            (unit or controllers.setdefault(1, Controller(registers))).add_loop(element)
+    return controllers or {1: Controller(registers)}
 
 
 def length(frame):
@@ -100,7 +108,9 @@ def serve_client(conn, controllers, lock):
 
 
 def main():
-    controllers, lock = load(sys.argv[2] if len(sys.argv) > 2 else None), threading.Lock()
+    config = [a for a in sys.argv[2:] if a.split("/")[0] not in FIRMWARE]
+    firmware = [a for a in sys.argv[2:] if a.split("/")[0] in FIRMWARE]
+    controllers, lock = load(config[0] if config else None, fixed(*firmware)), threading.Lock()
     server = socket.socket()
     server.setsockopt(socket.SOL_SOCKET, socket.SO_REUSEADDR, 1)
     server.bind(("127.0.0.1", int(sys.argv[1])))
