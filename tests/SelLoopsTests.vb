@@ -273,6 +273,9 @@ Public Class SelLoopsTests
 
     Private Function Open(ByVal Kind As String, ByVal Name As String) As Form
         Dim oForm As Form = Example.OpenDialog(Kind, Name)
+        ' Mono cascades each new form further from the corner; Copy and Print capture the dialog
+        ' from the screen, so it is kept whole on the display.
+        oForm.StartPosition = FormStartPosition.Manual
         oForm.Show()
         Dim tv As TreeView = Ctl(Of TreeView)(oForm, "tvOPC")
         Pump(Function() tv.Nodes.Count = 2 AndAlso Ctl(Of DataGridView)(oForm, "dgvLoops").Columns.Contains("Equipment"))
