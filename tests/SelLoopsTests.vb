@@ -58,9 +58,17 @@ Public Class SelLoopsFixture
 End Class
 
 ''' <summary>
+''' The grid is edited with the mouse and keys of the display, which no other test's window may take.
+''' </summary>
+<CollectionDefinition("SelLoops", DisableParallelization:=True)>
+Public Class SelLoopsCollection
+End Class
+
+''' <summary>
 ''' One test a job of frmSelLoops and frmAsgnEq, each on a dialog opened as the example opens it
 ''' and used through its controls, with the result read back from the database.
 ''' </summary>
+<Collection("SelLoops")>
 Public Class SelLoopsTests
     Implements IClassFixture(Of SelLoopsFixture), IDisposable
 
