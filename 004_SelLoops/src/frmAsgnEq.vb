@@ -90,6 +90,7 @@ Public Class frmAsgnEq
     End Sub
 
     Private Sub frmAsgnEq_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize, Me.Shown
+        ' Placed again once shown, as in frmSelLoops.
         btnClose.Left = Me.Width - 150
         btnClose.Top = Me.Height - 55
     End Sub

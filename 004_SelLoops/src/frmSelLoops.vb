@@ -2000,6 +2000,7 @@ Public Class frmSelLoops
     ''' <summary>
     ''' Buttons are laid out right to left from btnCls, 20 px apart, with 60 px before btnAsEq. For
     ''' example, a Width of 804 puts btnCls at 654, btnPrt at 563, btnCpy at 475 and btnAsEq at 296.
+    ''' Once shown they are placed again: Mono scales them once more after the first layout.
     ''' </summary>
     Private Sub frmSelLoops_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize, Me.Shown
         Me.pnlStatus.Left = 0
