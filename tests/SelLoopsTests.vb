@@ -344,24 +344,35 @@ Public Class SelLoopsTests
 
     ''' <summary>
     ''' Clicks the cell, types the text and commits it with the key, on the display as a user does,
-    ''' until the edit ends or a message answers it. DoEvents leaves out the key preprocessing that
-    ''' takes Enter and Tab, so a message loop runs meanwhile.
+    ''' until the edit ends or a message answers it.
     ''' </summary>
     Private Sub EditCell(ByVal dgv As DataGridView, ByVal Row As Integer, ByVal Column As String, ByVal Text As String, ByVal Key As String)
         Dim oCell As Drawing.Rectangle = dgv.GetCellDisplayRectangle(dgv.Columns(Column).Index, Row, False)
         Dim oPoint As Drawing.Point = dgv.PointToScreen(oCell.Location + New Drawing.Size(oCell.Width \ 2, oCell.Height \ 2))
         Process.Start("xdotool", String.Format("mousemove {0} {1} click 1 type -- {2}", oPoint.X, oPoint.Y, Text)).WaitForExit()
         Pump(Function() dgv.IsCurrentCellInEditMode AndAlso dgv.EditingControl.Text = Text)
+        Dim oKeys As New KeyPreprocessing
+        Application.AddMessageFilter(oKeys)
         Process.Start("xdotool", "key " & Key).WaitForExit()
         Dim iMessages As Integer = moMessages.Count
-        Dim oWatch As Stopwatch = Stopwatch.StartNew()
-        Dim oLoop As New ApplicationContext
-        Using oTick As New Timer With {.Interval = 20, .Enabled = True}
-            AddHandler oTick.Tick, Sub() If Not dgv.IsCurrentCellInEditMode OrElse moMessages.Count > iMessages OrElse oWatch.ElapsedMilliseconds > 15000 Then oLoop.ExitThread()
-            Application.Run(oLoop)
-        End Using
+        Pump(Function() Not dgv.IsCurrentCellInEditMode OrElse moMessages.Count > iMessages)
+        Application.RemoveMessageFilter(oKeys)
         Application.DoEvents()
     End Sub
+
+    ''' <summary>
+    ''' Hands a key to its control's key preprocessing, where Enter and Tab reach the grid, as the
+    ''' program's message loop does and DoEvents does not.
+    ''' </summary>
+    Private Class KeyPreprocessing
+        Implements IMessageFilter
+
+        Public Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
+            Const WM_KEYDOWN As Integer = &H100
+            Dim oControl As Control = Control.FromHandle(m.HWnd)
+            Return m.Msg = WM_KEYDOWN AndAlso oControl IsNot Nothing AndAlso oControl.PreProcessControlMessage(m) = PreProcessControlState.MessageProcessed
+        End Function
+    End Class
 
     Private Shared Sub RaiseEvent_(ByVal oControl As Control, ByVal Method As String, ByVal Args As EventArgs)
         GetType(Control).GetMethod(Method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(oControl, {Args})
