@@ -103,6 +103,24 @@ Public Class IncubatorTests
       Assert.Equal("GOOD", oIncubator.Status)
     End Using
   End Sub
+
+  ''' <summary>
+  ''' The incubator sends no echo; its reply to the frame starts with CR, the frame's last byte.
+  ''' </summary>
+  <Fact>
+  Public Sub SybetraComm_BytesWrittenSucceedAndMissingEchoesFail()
+    Dim oComm As New SybetraComm.SybetraComm
+    Assert.False(oComm.Open("/dev/ttyUSB" & Tty(1)))
+    Try
+      Assert.False(oComm.TxData(New Byte() {AscW("V"c), 13}))
+      oComm.RxTerminator = SybetraComm.SybetraComm.Terminators.LF
+      Assert.Equal("CO170R V2.05" & vbCrLf, oComm.RxData())
+      oComm.Echo = True
+      Assert.True(oComm.TxData(1, "V" & vbCr))
+    Finally
+      oComm.Close()
+    End Try
+  End Sub
 End Class
 
 Public Class ControllerTests

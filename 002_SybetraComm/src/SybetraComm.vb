@@ -225,12 +225,13 @@ Public Class SybetraComm
       i = 0
       Try
         ' A byte is written only once the output buffer is empty, polling every 15 ms, so with
-        ' Echo on each echo is read before the next byte goes out.
+        ' Echo on each echo is read before the next byte goes out. ReadEcho clears mComError, so
+        ' the error so far is read before it runs: one missing or wrong echo fails the frame.
         Do While i < bTxData.Length
           If Rs232.BytesToWrite = 0 Then
             Rs232.RtsEnable = True
             Rs232.Write(bTxData, i, 1)
-            If mEcho Then mComError = ReadEcho(bTxData(i), 1)
+            If mEcho Then mComError = mComError Or ReadEcho(bTxData(i), 1)
             i += 1
           Else
             Threading.Thread.Sleep(15)
@@ -260,6 +261,7 @@ Public Class SybetraComm
           bOneByte(0) = Data(i)
           Rs232.Write(bOneByte, 0, 1)
         Next
+        mComError = False
       End If
 
     Catch ex As Exception
@@ -355,7 +357,7 @@ Public Class SybetraComm
   End Function
   ''' <summary>
   ''' Consumes one received byte per byte sent, waiting up to the port's ReadTimeout; a timeout is
-  ''' logged and returned as True.
+  ''' logged and returned as True, as is a byte that differs from the one sent.
   ''' </summary>
   Private Function ReadEcho(ByVal Write_byte As Byte, _
                             ByVal NumBytes As Integer) As Boolean
@@ -364,8 +366,8 @@ Public Class SybetraComm
     mComError = False
     Try
       Dim readbuffer As Byte = CByte(Rs232.ReadByte)
-      If readbuffer = Write_byte Then
-        mComError = False
+      If readbuffer <> Write_byte Then
+        mComError = True
       End If
     Catch ex As Exception
       oLogger.LogEvent(NbsEventLogger.NBSEventLogger.LogType.TroubleShoot, NbsEventLogger.NBSEventLogger.LogTargets.File, mModName & "." & mProcName & ":Error occurred while trying to read echo. " & ex.Message)
