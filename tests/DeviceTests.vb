@@ -105,6 +105,37 @@ Public Class IncubatorTests
   End Sub
 
   ''' <summary>
+  ''' Commands go out in loop order, so once the temperature setpoint set last is reported, the CO2
+  ''' command set before it has been sent too. A pass starts with a read that waits its 1 s timeout,
+  ''' then a command waits 500 ms for its OK.
+  ''' </summary>
+  <Fact>
+  Public Sub ZalraNoDev_SendsTheLatestSetpointOfALoop()
+    Using oIncubator As New LorneRio.clsZalraNoDev("/dev/ttyUSB" & Tty(1))
+      Assert.True(WaitFor(Function() oIncubator.SPWriteable(0) And oIncubator.SPWriteable(1)))
+      Dim fCO2 As Single = oIncubator.SP(1)
+      oIncubator.SP(1) = 7.5F
+      oIncubator.SP(1) = fCO2
+      oIncubator.SP(0) = 36.5F
+      Assert.True(WaitFor(Function() oIncubator.SP(0) = 36.5F))
+      Assert.Equal(fCO2, oIncubator.SP(1))
+      oIncubator.SP(1) = 6.0F
+      Threading.Thread.Sleep(1250)
+      oIncubator.SP(1) = 6.5F
+      Assert.True(WaitFor(Function() oIncubator.SP(1) = 6.5F))
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub ZalraNoDev_StatusGoesBadWhenThePortFails()
+    Using oIncubator As New LorneRio.clsZalraNoDev("/dev/ttyUSB" & Tty(1))
+      Assert.True(WaitFor(Function() oIncubator.Status = "GOOD"))
+      StartScript("stop " & mDevice)
+      Assert.True(WaitFor(Function() oIncubator.Status = "BAD"))
+    End Using
+  End Sub
+
+  ''' <summary>
   ''' The incubator sends no echo; its reply to the frame starts with CR, the frame's last byte.
   ''' </summary>
   <Fact>

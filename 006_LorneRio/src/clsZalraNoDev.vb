@@ -29,7 +29,8 @@ Public Class clsZalraNoDev
     Private mArSPs(3) As Single
     ''' <summary>
     ''' Holds one pending command per loop, with an empty string meaning nothing to send. SP Set
-    ''' fills an entry and the poll thread clears it once the device answers OK.
+    ''' fills an entry and the poll thread clears it once the device answers OK to it, unless a
+    ''' new Set has replaced it meanwhile.
     ''' </summary>
     Private mArCmds(3) As String
     Private mArLoops(3) As String
@@ -157,10 +158,11 @@ Public Class clsZalraNoDev
             If ((LpIndex >= 0) And (LpIndex < 4)) Then
                 If (mbSettable(LpIndex)) Then
                     ' Only the latest value per loop is kept, and a new Set overwrites an unsent
-                    ' command. RH never gets a prefix, so its setpoint is never sent. Str puts a
-                    ' leading space before a positive number and always uses a "." decimal point.
-                    ' For example, 37.5 on loop 0 becomes "PT 37.5" followed by CR.
-                    If ((mArSPs(LpIndex) <> value) And (msSPCmds(LpIndex) <> "")) Then
+                    ' command, even with the setpoint the device reports; with none pending, that
+                    ' setpoint is not sent again. RH never gets a prefix, so its setpoint is never
+                    ' sent. Str puts a leading space before a positive number and always uses a "."
+                    ' decimal point. For example, 37.5 on loop 0 becomes "PT 37.5" followed by CR.
+                    If ((mArSPs(LpIndex) <> value Or mArCmds(LpIndex) <> "") And (msSPCmds(LpIndex) <> "")) Then
                         mArCmds(LpIndex) = msSPCmds(LpIndex) & Str(value) & Chr(&HD)
                     End If
                 End If
@@ -210,8 +212,8 @@ Public Class clsZalraNoDev
         ' read timeouts.
         Do While mbSerialCommFlag
 
-            ' Any exception, such as a write timeout, is swallowed so that polling continues for
-            ' as long as the flag is set.
+            ' Any exception, such as a write to a port that has gone, counts as a failed exchange
+            ' and pauses the pass, so that polling continues for as long as the flag is set.
             Try
 
                 ' clear out any unexpected characters that might be waiting. The important thing here
@@ -229,8 +231,9 @@ Public Class clsZalraNoDev
                 For i = 0 To 3
                     ' Commands go out in loop order before polling. A command stays queued and is
                     ' resent on each pass until it is acknowledged.
-                    If (mArCmds(i) <> "") Then
-                        moPort.Write(mArCmds(i))
+                    Dim sCmd As String = mArCmds(i)
+                    If (sCmd <> "") Then
+                        moPort.Write(sCmd)
                         ' ReadExisting does not wait, so the sleep gives the device time to reply.
                         System.Threading.Thread.Sleep(500)
 
@@ -240,7 +243,8 @@ Public Class clsZalraNoDev
                             ' InStr is 1-based, so "> 1" requires "OK" to start at the second
                             ' character or later.
                             If (InStr(Str, "OK") > 1) Then
-                                mArCmds(i) = ""
+                                ' A command set while this one waited for its OK stays queued.
+                                Interlocked.CompareExchange(Of String)(mArCmds(i), "", sCmd)
                                 miRetries = 0
                             Else
                                 miRetries += 1
@@ -305,7 +309,8 @@ Public Class clsZalraNoDev
 
 
             Catch ex As Exception
-
+                miRetries += 1
+                System.Threading.Thread.Sleep(500)
             End Try
 
         Loop
