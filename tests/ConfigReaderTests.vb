@@ -39,6 +39,22 @@ Public Class ConfigReaderTests
     End Sub
 
     <Fact>
+    Public Sub ReadCfgFile_NonNumericPortOrMalformedXmlReturnsFalse()
+        Dim sPath As String = WriteConfig("IPADDRESS")
+        Dim sText As String = File.ReadAllText(sPath)
+        File.WriteAllText(sPath, sText.Replace("TCPPORT=""1001""", "TCPPORT=""tcp"""))
+        Assert.False(New UCConfigRdr.clsCfgRdr(sPath).ReadCfgFile())
+        File.WriteAllText(sPath, sText.Replace("</OPCLoop>", ""))
+        Assert.False(New UCConfigRdr.clsCfgRdr(sPath).ReadCfgFile())
+        sPath = WriteConfig("IPADDR")
+        sText = File.ReadAllText(sPath)
+        File.WriteAllText(sPath, sText.Replace("TCPPORT=""1001""", "TCPPORT=""tcp"""))
+        Assert.False(New UCTCPConfigRdr.clsCfgRdr(sPath).ReadCfgFile())
+        File.WriteAllText(sPath, sText.Replace("</OPCLoop>", ""))
+        Assert.False(New UCTCPConfigRdr.clsCfgRdr(sPath).ReadCfgFile())
+    End Sub
+
+    <Fact>
     Public Sub UCTCPConfigRdr_MissingFileReturnsFalse()
         Assert.False(New UCTCPConfigRdr.clsCfgRdr(Path.Combine(Path.GetTempPath(), "no-such-uc.xml")).ReadCfgFile())
     End Sub

@@ -99,15 +99,20 @@ Public Class clsCfgRdr
         ' Now process the XML document.
         '
         Do
-            bMoreData = oXmlRdr.Read()
+            Try
+                bMoreData = oXmlRdr.Read()
+            Catch ex As Exception
+                bMoreData = False
+            End Try
             '
             ' ****************************************************************************
             ' Check for success
             '
             If bMoreData Then
-                ' Any exception while handling a node ends the loop. This includes malformed XML
-                ' and a non-numeric MODBUSID or TCPPORT, which CInt cannot convert. Controllers
-                ' parsed before that point stay in the dictionary.
+                ' Any exception while reading or handling a node ends the loop. This includes
+                ' malformed XML and a non-numeric MODBUSID or TCPPORT, which CInt cannot convert.
+                ' Controllers parsed before that point stay in the dictionary, and ReadCfgFile
+                ' returns False.
                 Try
                     '
                     ' ***********************************************************************
@@ -168,7 +173,9 @@ Public Class clsCfgRdr
             ' Retrieve the next file element
             '
         Loop While bMoreData
-        bOK = True
+        ' The file was read whole only when the reader reached its end.
+        bOK = oXmlRdr.EOF
+        oRdr.Close()
 
         '
         ' ****************************************************************************

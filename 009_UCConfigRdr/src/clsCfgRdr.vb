@@ -54,8 +54,8 @@ Public Class clsCfgRdr
     End Property
 
     ''' <summary>
-    ''' Returns False only for an empty path or a missing file; otherwise True. A parse exception
-    ''' ends the loop, keeping the controllers built so far.
+    ''' Returns False for an empty path, a missing file or a parse exception; otherwise True. A
+    ''' parse exception ends the loop, keeping the controllers built so far.
     ''' </summary>
     Public Function ReadCfgFile() As Boolean
 
@@ -121,8 +121,8 @@ Public Class clsCfgRdr
         fsReader.Close()
         fsReader.Dispose()
 
-        'if we got this far we read the file successfully
-        rReadOK = True
+        'the file was read successfully only when the reader reached its end
+        rReadOK = xtReader.EOF
         Return rReadOK
     End Function
     ''' <summary>
