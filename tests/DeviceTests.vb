@@ -154,6 +154,11 @@ Public Class IncubatorTests
   End Sub
 End Class
 
+<CollectionDefinition("Controller", DisableParallelization:=True)>
+Public Class ControllerCollection
+End Class
+
+<Collection("Controller")>
 Public Class ControllerTests
   Private Shared Function Config(ByVal port As Integer) As String
     Dim sPath As String = Path.GetTempFileName()
@@ -226,6 +231,93 @@ Public Class ControllerTests
       End Using
     Finally
       oListener.Stop()
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub UCTCPModbus_WriteOfAValueThatIsNoNumberIsDropped()
+    Dim oController As UCConfigRdr.clsUnivController = Controller(Tcp(2))
+    Dim mDevice As String = "uc=" & Tcp(2) & ":" & Config(Tcp(2))
+    StartScript(mDevice)
+    Try
+      Using oPoller As New TCPModbus.clsUCTCPModbus(oController)
+        oPoller.WriteUCItem("Temp.SP", "warm")
+        Dim oPV As UCConfigRdr.clsUCOPCItem = oController.GetLoopByName("Temp").GetUCItem("PV")
+        Assert.True(WaitFor(Function() oPV.Quality = 192))
+      End Using
+    Finally
+      StartScript("stop " & mDevice)
+    End Try
+  End Sub
+
+  ''' <summary>
+  ''' Writes of items the controller lacks, from another thread, while the poll thread goes
+  ''' through the queue, against a controller of the test's own that counts its connections.
+  ''' </summary>
+  <Fact>
+  Public Sub UCTCPModbus_WritesFromAnotherThreadKeepTheConnection()
+    Dim oListener As New TcpListener(IPAddress.Loopback, Tcp(3))
+    oListener.Start()
+    Dim iConnections As Integer = 0
+    Dim tServer As New Threading.Thread(
+      Sub()
+        Try
+          Do
+            Threading.ThreadPool.QueueUserWorkItem(AddressOf Answer, oListener.AcceptTcpClient())
+            iConnections += 1
+          Loop
+        Catch ex As Exception
+        End Try
+      End Sub)
+    tServer.Start()
+    Try
+      Using oPoller As New TCPModbus.clsUCTCPModbus(Controller(Tcp(3)))
+        Dim dEnd As Date = Now.AddSeconds(3)
+        Dim i As Integer = 0
+        Do While Now < dEnd
+          oPoller.WriteUCItem("Temp.Setpoint" & i Mod 10, i)
+          i += 1
+        Loop
+        Assert.Equal(1, iConnections)
+      End Using
+    Finally
+      oListener.Stop()
+    End Try
+  End Sub
+
+  ''' <summary>
+  ''' Nothing listens on Tcp(1) outside the test above that uses it; the tests of this class run
+  ''' apart from other tests, which open files and sockets of their own.
+  ''' </summary>
+  <Fact>
+  Public Sub UCTCPModbus_UnreachableControllerLeavesNoSocketsOpen()
+    Dim iOpen As Integer = Directory.GetFileSystemEntries("/proc/self/fd").Length
+    Using oPoller As New TCPModbus.clsUCTCPModbus(Controller(Tcp(1)))
+      Threading.Thread.Sleep(4500)
+    End Using
+    Assert.InRange(Directory.GetFileSystemEntries("/proc/self/fd").Length, 0, iOpen + 1)
+  End Sub
+
+  ''' <summary>
+  ''' Answers each read with 2.5 and each write as done, until the client closes.
+  ''' </summary>
+  Private Shared Sub Answer(ByVal oClient As Object)
+    Try
+      Using oTcp As TcpClient = oClient, oStream As NetworkStream = oTcp.GetStream()
+        Dim bReq(12) As Byte
+        Do While oStream.Read(bReq, 0, 8) = 8
+          Dim bResp() As Byte = {bReq(0), 3, 4, &H40, &H20, 0, 0, 0, 0}
+          If bReq(1) = 16 Then
+            oStream.Read(bReq, 8, bReq(6) + 1)
+            bResp = New Byte() {bReq(0), 16, bReq(2), bReq(3), bReq(4), bReq(5), 0, 0}
+          End If
+          Dim iCrc As Integer = Crc16(bResp, bResp.Length - 2)
+          bResp(bResp.Length - 2) = CByte(iCrc And &HFF)
+          bResp(bResp.Length - 1) = CByte(iCrc >> 8)
+          oStream.Write(bResp, 0, bResp.Length)
+        Loop
+      End Using
+    Catch ex As Exception
     End Try
   End Sub
 

@@ -52,15 +52,18 @@ Public Class clsUCTCPModbus
 #Region "Methods"
     ''' <summary>
     ''' Only the latest value per key is kept. Several writes to the same item before the thread
-    ''' sends them result in a single write of the last value.
+    ''' sends them result in a single write of the last value. The queue is locked while the
+    ''' thread sends from it, so a call may wait for one write's reply.
     ''' </summary>
     Public Sub WriteUCItem(ByVal UCItem As String, ByVal Value As Object)
         If Not moSetReqs Is Nothing Then
-            If moSetReqs.ContainsKey(UCItem) Then
-                moSetReqs(UCItem) = Value
-            Else
-                moSetReqs.Add(UCItem, Value)
-            End If
+            SyncLock moSetReqs
+                If moSetReqs.ContainsKey(UCItem) Then
+                    moSetReqs(UCItem) = Value
+                Else
+                    moSetReqs.Add(UCItem, Value)
+                End If
+            End SyncLock
         End If
 
     End Sub
@@ -77,9 +80,10 @@ Public Class clsUCTCPModbus
         Do
             If Not moController Is Nothing Then
 
-                ' A new socket is created on every pass. The inner loop ends on stop, disconnect
-                ' or any exception, and after the one-second pause below the connection is tried
-                ' again.
+                ' A new socket is created on every pass, once the last one is closed. The inner loop
+                ' ends on stop, disconnect or any exception, and after the one-second pause below
+                ' the connection is tried again.
+                If Not moSckt Is Nothing Then moSckt.Close()
                 moSckt = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
                 Try
                     moSckt.Connect(msHostname, miTCPPort)
@@ -102,45 +106,47 @@ Public Class clsUCTCPModbus
                         Do While Not mbStopThread And moSckt.Connected
 
                             If Not moSetReqs Is Nothing Then
-                                If moSetReqs.Count > 0 Then
+                                SyncLock moSetReqs
+                                    If moSetReqs.Count > 0 Then
 #Region "WriteItem"
-                                    For Each sReqKey As String In moSetReqs.Keys
-                                        oLoop = Nothing
-                                        oItem = Nothing
-                                        sKey = sReqKey
-                                        ' Request keys have the form loop name, dot, item name,
-                                        ' split at the first dot. iLoc > 1 requires a nonempty
-                                        ' loop name.
-                                        iLoc = InStr(sReqKey, ".")
-                                        If iLoc > 1 Then
-                                            Try
-                                                oLoop = moController.Loops.Item(Left(sReqKey, iLoc - 1))
-                                                If Not oLoop Is Nothing Then
-                                                    oItem = oLoop.UCItems.Item(Right(sReqKey, Len(sReqKey) - iLoc))
-                                                    oVal = moSetReqs(sReqKey)
-                                                    ' Only the first request that resolves is taken per
-                                                    ' cycle, and it is removed after this loop ends,
-                                                    ' because removing a key while enumerating Keys
-                                                    ' would throw. A request that stays queued waits for
-                                                    ' a later cycle.
-                                                    Exit For
-                                                End If
-                                            Catch ex As Exception
-                                            End Try
-                                        End If
-                                    Next
-                                    If Not oItem Is Nothing Then
-                                        ' A request that returns False stays queued and is sent
-                                        ' again on the next cycle with whatever value is then
-                                        ' stored for it.
-                                        If WriteItemValue(moController.ModbusID, oItem, oVal) Then
+                                        For Each sReqKey As String In moSetReqs.Keys
+                                            oLoop = Nothing
+                                            oItem = Nothing
+                                            sKey = sReqKey
+                                            ' Request keys have the form loop name, dot, item name,
+                                            ' split at the first dot. iLoc > 1 requires a nonempty
+                                            ' loop name.
+                                            iLoc = InStr(sReqKey, ".")
+                                            If iLoc > 1 Then
+                                                Try
+                                                    oLoop = moController.Loops.Item(Left(sReqKey, iLoc - 1))
+                                                    If Not oLoop Is Nothing Then
+                                                        oItem = oLoop.UCItems.Item(Right(sReqKey, Len(sReqKey) - iLoc))
+                                                        oVal = moSetReqs(sReqKey)
+                                                        ' Only the first request that resolves is taken per
+                                                        ' cycle, and it is removed after this loop ends,
+                                                        ' because removing a key while enumerating Keys
+                                                        ' would throw. A request that stays queued waits for
+                                                        ' a later cycle.
+                                                        Exit For
+                                                    End If
+                                                Catch ex As Exception
+                                                End Try
+                                            End If
+                                        Next
+                                        If Not oItem Is Nothing Then
+                                            ' A request that returns False stays queued and is sent
+                                            ' again on the next cycle with whatever value is then
+                                            ' stored for it.
+                                            If WriteItemValue(moController.ModbusID, oItem, oVal) Then
+                                                moSetReqs.Remove(sKey)
+                                            End If
+                                        Else
                                             moSetReqs.Remove(sKey)
                                         End If
-                                    Else
-                                        moSetReqs.Remove(sKey)
-                                    End If
 #End Region
-                                End If
+                                    End If
+                                End SyncLock
                             End If
                             If Not moController.FirmwareItem Is Nothing Then
                                 If iCycleCtr Mod moController.FirmwareItem.UpdateRate = 0 Then
@@ -370,32 +376,37 @@ Public Class clsUCTCPModbus
         bReq(5) = CByte(iNumRegs Mod 256)
         ' The byte count is the number of data bytes that follow, 2 per register.
         bReq(6) = CByte(iNumRegs * 2)
-        Select Case UCase(Item.DataType)
-            Case "FLOAT"
-                fVal = CSng(Value)
-                bcmMode = BitConverter.GetBytes(fVal)
-                ' Sends the float high byte first, the reverse of BitConverter's little-endian
-                ' output, matching how ReadItemValue decodes it.
-                bReq(7) = bcmMode(3)
-                bReq(8) = bcmMode(2)
-                bReq(9) = bcmMode(1)
-                bReq(10) = bcmMode(0)
-            Case "BOOL"
-                If CBool(Value) Then
-                    ' True is written as 0xFFFF and False as 0 in a single register. ReadItemValue
-                    ' treats any nonzero as True, so both read back as written.
-                    bReq(7) = &HFF 'high byte
-                    bReq(8) = &HFF 'low byte
-                Else
-                    bReq(7) = 0 'high byte
-                    bReq(8) = 0 'low byte
-                End If
-            Case "CMLOOKUP"
-                bReq(7) = 0 'high byte (first register)
-                ' The control mode name is turned into its number, and only the low byte of the
-                ' register carries it.
-                bReq(8) = CByte(moController.GetControlModeNumber(CStr(Value))) 'low byte
-        End Select
+        ' A value that can't be converted to the item's type is never sent: True drops the request.
+        Try
+            Select Case UCase(Item.DataType)
+                Case "FLOAT"
+                    fVal = CSng(Value)
+                    bcmMode = BitConverter.GetBytes(fVal)
+                    ' Sends the float high byte first, the reverse of BitConverter's little-endian
+                    ' output, matching how ReadItemValue decodes it.
+                    bReq(7) = bcmMode(3)
+                    bReq(8) = bcmMode(2)
+                    bReq(9) = bcmMode(1)
+                    bReq(10) = bcmMode(0)
+                Case "BOOL"
+                    If CBool(Value) Then
+                        ' True is written as 0xFFFF and False as 0 in a single register. ReadItemValue
+                        ' treats any nonzero as True, so both read back as written.
+                        bReq(7) = &HFF 'high byte
+                        bReq(8) = &HFF 'low byte
+                    Else
+                        bReq(7) = 0 'high byte
+                        bReq(8) = 0 'low byte
+                    End If
+                Case "CMLOOKUP"
+                    bReq(7) = 0 'high byte (first register)
+                    ' The control mode name is turned into its number, and only the low byte of the
+                    ' register carries it.
+                    bReq(8) = CByte(moController.GetControlModeNumber(CStr(Value))) 'low byte
+            End Select
+        Catch ex As Exception
+            Return True
+        End Try
 
         CalcCRC16(bReq, iNumRegs * 2 + 7, bCRC)
         bReq(iNumRegs * 2 + 7) = bCRC(0)
@@ -425,6 +436,9 @@ Public Class clsUCTCPModbus
             If bCRC(0) <> bResp(iLen - 2) Or bCRC(1) <> bResp(iLen - 1) Then
                 Return False
             End If
+        ElseIf moSckt.Available = 0 Then
+            ' No reply within the wait: the request stays queued and is sent again.
+            Return False
         End If
         Return True
     End Function
