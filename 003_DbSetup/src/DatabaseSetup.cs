@@ -98,9 +98,10 @@ namespace DbSetup
             SqlCommand myCommand;
             try
             {
-                // NOINIT appends to any existing file of that name instead of overwriting it, and
-                // STATS = 10 has the server report progress every ten percent.
-                queryStr = "BACKUP DATABASE [" + EscapeIdentifier(databaseName) + "] TO  DISK = N'c:\\Program Files\\Microsoft SQL Server\\MSSQL10.SQLEXPRESS\\MSSQL\\backup\\" + EscapeLiteral(databaseName) + ".bak' WITH NOFORMAT, NOINIT,  NAME = N'" + EscapeLiteral(databaseName) + "-Full Database Backup', SKIP, NOREWIND, NOUNLOAD,  STATS = 10";
+                // INIT overwrites the backup sets of any file of that name, such as one that an
+                // earlier failed copy left behind, and STATS = 10 has the server report progress
+                // every ten percent.
+                queryStr = "BACKUP DATABASE [" + EscapeIdentifier(databaseName) + "] TO  DISK = N'c:\\Program Files\\Microsoft SQL Server\\MSSQL10.SQLEXPRESS\\MSSQL\\backup\\" + EscapeLiteral(databaseName) + ".bak' WITH NOFORMAT, INIT,  NAME = N'" + EscapeLiteral(databaseName) + "-Full Database Backup', SKIP, NOREWIND, NOUNLOAD,  STATS = 10";
                 myCommand = new SqlCommand(queryStr, conn);
                 // The timeout is in seconds; 1000 gives large backups about sixteen minutes before
                 // the command is cancelled.
@@ -206,14 +207,21 @@ namespace DbSetup
                 eventLogger.LogEvent(NbsEventLogger.NBSEventLogger.LogType.Error, NbsEventLogger.NBSEventLogger.LogTargets.LogFile, " " + sTrace.GetFrame(1).GetMethod() + " Databasesetup.databasebackup  Database Name is " + databaseName + " -  Error Number " + ex.Number.ToString() + " " + ex.ToString());
                 returnvalue.SqlError = getExceptiondetails(ex.Number);
                 returnvalue.ExceptionMessage = ex.Message;
-                // The database is set back to multi user only if the connection is still open. If
-                // this statement throws inside the catch, it escapes the method.
+                // The database is set back to multi user only if the connection is still open. A
+                // database that a failed restore never made can't be altered: that error is
+                // dropped, and the restore's own error is returned.
                 if (conn.State == ConnectionState.Open)
                 {
                     queryStr = "Use Master Alter Database [" + EscapeIdentifier(databaseName) + "] SET MULTI_USER with NO_WAIT";
                     myCommand2 = new SqlCommand(queryStr, conn);
                     myCommand2.CommandTimeout = 1000;
-                    myCommand2.ExecuteNonQuery();
+                    try
+                    {
+                        myCommand2.ExecuteNonQuery();
+                    }
+                    catch (SqlException)
+                    {
+                    }
                     conn.Close();
                 }
                 return returnvalue;
