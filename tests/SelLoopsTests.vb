@@ -239,6 +239,13 @@ Public Class SelLoopsTests
         Assert.Equal("Run: Clock - Parameters (ReadOnly)", oForm.Text)
         Assert.False(Ctl(Of Button)(oForm, "btnAddQUAVOVEX").Enabled)
         oForm.Close()
+        ' Without EFT rows: Load's one message, none from the clock's ticks after it.
+        Execute("Clock", "DELETE FROM EFT WHERE EFTID > @p", 0)
+        oForm = Open("Batch", "Clock")
+        Dim oWatch As Stopwatch = Stopwatch.StartNew()
+        Pump(Function() oWatch.ElapsedMilliseconds > 2500)
+        Assert.StartsWith("Error in RefreshloopsGrid - GetStartEFT", moMessages.Single())
+        oForm.Close()
     End Sub
 
     <Fact>
@@ -265,12 +272,15 @@ Public Class SelLoopsTests
     End Sub
 
     <Fact>
-    Public Sub AssignEquipment_RecipeInUseClosesAfterItsMessage()
+    Public Sub AssignEquipment_RecipeInUseOrARunClosesAfterItsMessage()
         Dim oForm As Form = Example.OpenDialog("AsgnEq", "InUse")
         Execute("RecipeDatabase", "UPDATE Recipe SET UsedInBatch = 1 WHERE RecipeName = @p", "InUse")
         oForm.Show()
         Pump(Function() oForm.IsDisposed)
-        Assert.Equal({"Equipment cannot be re-assigned for a setup that is in use."}, moMessages)
+        oForm = New frmAsgnEq("InUse", "Batch", Nothing)
+        oForm.Show()
+        Pump(Function() oForm.IsDisposed)
+        Assert.Equal({"Equipment cannot be re-assigned for a setup that is in use.", "Assign equipment services are only available for recipes"}, moMessages)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -43,8 +43,9 @@ Public Class frmAsgnEq
         msDBType = DBType
         moErrLog = ErrLog
         If msDBType <> "Recipe" Then
+            ' The form closes in Load: closed before its handle exists, it would be disposed
+            ' before the caller shows it.
             MsgBox("Assign equipment services are only available for recipes")
-            Me.Close()
             Exit Sub
         End If
 
@@ -83,6 +84,9 @@ Public Class frmAsgnEq
                 Me.Close()
                 Return
             End If
+        Else
+            Me.Close()
+            Return
         End If
         FillLoopsGrid()
         BrowseServers()
@@ -325,7 +329,7 @@ Public Class frmAsgnEq
         End Try
 
         Me.Cursor = Cursors.Arrow
-        tvOPC.Nodes.Item(0).Expand()
+        If tvOPC.Nodes.Count > 0 Then tvOPC.Nodes.Item(0).Expand()
         GroupBox1.Text = msOPCServers
 
     End Sub

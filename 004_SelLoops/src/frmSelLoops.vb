@@ -215,8 +215,8 @@ Public Class frmSelLoops
     End Sub
 
     ''' <summary>
-    ''' Returns the StartTime of the last EFT row. It returns Now when that value is missing, not a
-    ''' date, or unreadable, which makes the run time show zero.
+    ''' Returns the StartTime of the last EFT row. It returns Now when that value is missing (as
+    ''' when the table has no rows), not a date, or unreadable, which makes the run time show zero.
     ''' </summary>
     Private Function GetLastEFTReset() As DateTime
         If moDB Is Nothing Then Return Now
@@ -228,6 +228,8 @@ Public Class frmSelLoops
         Try
             EFTTbl = New DataTable()
             sql = Me.moDB.GetDb(False, EFTTbl, msDBName, "EFT")
+            ' The timer calls this every second: a run without EFT rows shows no message.
+            If EFTTbl.Rows.Count = 0 Then Return Now
             CurEfT = EFTTbl.Rows(EFTTbl.Rows.Count - 1)
             If Not IsDate(CurEfT.Item("StartTime")) Then
                 dEFTStartTime = Now
@@ -323,7 +325,7 @@ Public Class frmSelLoops
 
         Me.Cursor = Cursors.Arrow
 
-        tvOPC.Nodes(0).Expand()
+        If tvOPC.Nodes.Count > 0 Then tvOPC.Nodes(0).Expand()
         Me.GroupBox1.Text = msOPCServers
     End Sub
 
