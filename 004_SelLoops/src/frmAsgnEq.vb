@@ -370,6 +370,7 @@ Public Class frmAsgnEq
                     MyNode.Nodes.Add(msNoItems)
                 Next
             Catch ex As Exception
+                If Not moErrLog Is Nothing Then moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.tvOPC_AfterExpand - " & ex.ToString)
             End Try
         ElseIf Strings.Left(e.Node.FullPath, 16) = "Network Servers\" Then
             Dim MyParent As TreeNode
@@ -456,6 +457,7 @@ Public Class frmAsgnEq
             Path = Application.StartupPath
             Dim SR As New IO.StreamReader(Path & "\QUAVOVEXServerList.txt")
             Dim ServerList As String = UCase(SR.ReadToEnd)
+            SR.Close()
 
             ' The match is a case-insensitive substring test against the whole of
             ' QUAVOVEXServerList.txt in the startup folder. A missing file is logged and counts as
@@ -518,6 +520,7 @@ Public Class frmAsgnEq
             If Not (moErrLog Is Nothing) Then
                 moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseOPCServer get status - " & ErrString.ToString)
             End If
+            moOPC.Disconnect()
             moOPC = Nothing
             Exit Sub
         End If
@@ -583,6 +586,7 @@ Public Class frmAsgnEq
             Me.Cursor = Cursors.Arrow
             MsgBox("Error " & ErrString.ToString & " at GetStatus.", 0, "QUAVOVEX net OPC Browser")
             If Not moErrLog Is Nothing Then moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseNetServer get status - " & ErrString.ToString)
+            moOPC.Disconnect()
             moOPC = Nothing
             Exit Sub
         End If
@@ -650,6 +654,7 @@ Public Class frmAsgnEq
             If Not (moErrLog Is Nothing) Then
                 moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseQUAVOVEXServer get status - " & ErrString.ToString)
             End If
+            moOPC.Disconnect()
             moOPC = Nothing
             Exit Sub
         End If

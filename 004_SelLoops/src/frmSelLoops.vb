@@ -379,6 +379,7 @@ Public Class frmSelLoops
             Me.Cursor = Cursors.Arrow
             MsgBox("Error " & hr.ToString & " at GetStatus.", , "QUAVOVEX OPC Browser")
             If Not moErrLog Is Nothing Then moErrLog.LogEvent(LogType.Error, LogTargets.EventLog, "Error in frmSelLoop.BrowseOPCServer get status - " & hr.ToString)
+            moOPC.Disconnect()
             moOPC = Nothing
             Return
         End If
@@ -465,6 +466,7 @@ Public Class frmSelLoops
             Me.Cursor = Cursors.Arrow
             MsgBox("Error " & hr.ToString & " at GetStatus.", , "QUAVOVEX net OPC Browser")
             If Not moErrLog Is Nothing Then moErrLog.LogEvent(LogType.Error, LogTargets.EventLog, "Error in frmSelLoop.BrowseNetServer get status - " & hr.ToString)
+            moOPC.Disconnect()
             moOPC = Nothing
             Return
         End If
@@ -554,6 +556,7 @@ Public Class frmSelLoops
             Me.Cursor = Cursors.Arrow
             MsgBox("Error " & hr.ToString & " at GetStatus.", , "QUAVOVEX OPC Browser")
             If Not moErrLog Is Nothing Then moErrLog.LogEvent(LogType.Error, LogTargets.EventLog, "Error in frmSelLoop.BrowseQUAVOVEXServer get status - " & hr.ToString)
+            moOPC.Disconnect()
             moOPC = Nothing
             Return
         End If
@@ -2116,6 +2119,7 @@ Public Class frmSelLoops
             Dim objReader As New System.IO.StreamReader(sPath & "\QUAVOVEXServerList.txt")
             Dim sList As String
             sList = UCase(objReader.ReadToEnd)
+            objReader.Close()
             If InStr(sList, UCase(Servername)) > 0 Then Return True
             Return False
         Catch ex As Exception
@@ -2159,9 +2163,12 @@ Public Class frmSelLoops
         mygraphics = Me.CreateGraphics
         captureSize = New Size(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height)
 
+        If Not memImage Is Nothing Then memImage.Dispose()
         memImage = New Bitmap(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height, mygraphics)
         memGraphics = Graphics.FromImage(memImage)
         memGraphics.CopyFromScreen(screenPoint.X, screenPoint.Y, 0, 0, captureSize)
+        memGraphics.Dispose()
+        mygraphics.Dispose()
 
         My.Computer.Clipboard.SetImage(memImage)
     End Sub
@@ -2183,6 +2190,8 @@ Public Class frmSelLoops
         memImage = New Bitmap(Me.ClientSize.Width, Me.ClientSize.Height - StatusStrip1.Height, mygraphics)
         memGraphics = Graphics.FromImage(memImage)
         memGraphics.CopyFromScreen(screenPoint.X, screenPoint.Y, 0, 0, captureSize)
+        memGraphics.Dispose()
+        mygraphics.Dispose()
 
         PD = New Drawing.Printing.PrintDocument
         PPD = New PrintDialog
@@ -2192,6 +2201,7 @@ Public Class frmSelLoops
             PD.Print()
         End If
         PD.Dispose()
+        PPD.Dispose()
     End Sub
 
     Private Sub btnCls_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCls.Click
