@@ -104,8 +104,8 @@ Public Class ULTFreezer
         mChannel1.SetupPort()
         mChannel1.Open()
         UpdateTimer.Enabled = True
-        ' The thread runs one RefreshTags pass alongside the timer. The busy flag decides
-        ' which of them drains the queue.
+        ' The thread runs one RefreshTags pass alongside the timer. RefreshTags lets one of
+        ' them at a time queue and drain.
         Channel1thread.Start()
         Return i
     End Function
@@ -121,27 +121,32 @@ Public Class ULTFreezer
     Private Function SetToRemote() As Boolean
         ' set all devices to remote mode
         Dim i As Integer
+        Dim port As U360
 
         For i = 0 To Devices.Count - 1
-            mChannel1.DevAddress = Devices.Item(i).ID
-            mChannel1.Echo = Devices.Item(i).echo
+            ' Each unit is reached on the port of its channel.
+            port = If(Devices.Item(i).channel = CHANNEL2, mChannel2, mChannel1)
+            port.DevAddress = Devices.Item(i).ID
+            port.Echo = Devices.Item(i).echo
             ' The current mode of each unit is saved so that RestoreLocalRemote can write it
-            ' back. Only the first port is used.
-            Devices.Item(i).LocalRemote = mChannel1.Mode
+            ' back.
+            Devices.Item(i).LocalRemote = port.Mode
 
-            mChannel1.Mode = 1
+            port.Mode = 1
         Next i
     End Function
 
     Function RestoreLocalRemote() As Boolean
         ' restore local/remote mode
         Dim i As Integer
+        Dim port As U360
 
         For i = 0 To Devices.Count - 1
-            mChannel1.DevAddress = Devices.Item(i).ID
-            mChannel1.Echo = Devices.Item(i).echo
-            ' Writes back the mode saved by SetToRemote, one unit at a time.
-            mChannel1.Mode = Devices.Item(i).LocalRemote
+            port = If(Devices.Item(i).channel = CHANNEL2, mChannel2, mChannel1)
+            port.DevAddress = Devices.Item(i).ID
+            port.Echo = Devices.Item(i).echo
+            ' Writes back the mode saved by SetToRemote, one unit at a time, on its port.
+            port.Mode = Devices.Item(i).LocalRemote
         Next
     End Function
 
@@ -563,7 +568,7 @@ idexit:
                             If Devices.Item(j).loops.Item(ii).UnitFlag Then
 
                                 Devices.Item(j).loops.Item(i).UnitFlag = True
-                                Devices.Item(j).loops.Item(i).UnitIndex = ii + tggl - 1
+                                Devices.Item(j).loops.Item(i).UnitIndex = tggl + SubItms
                                 Devices.Item(j).loops.Item(i).Units = Devices.Item(j).loops(ii).Units
                             End If
                             tmpitms.Devloop = i
@@ -589,7 +594,7 @@ idexit:
                             tmpitms.Devloop = ii
                             tmpitms.DeviceIndex = j
                             tmpitms.LoopIndex = counteritems
-                            tmpitms.ID = Devices.Item(j).loops.Item(i).ID
+                            tmpitms.ID = Devices.Item(j).loops.Item(ii).ID
                             tmpitms.LoopName = ("Units")
                             tmpitms.channel = Devices.Item(j).channel
                             DevHandle.Add(tmpitms)
@@ -666,10 +671,13 @@ idexit:
             End While
 
             ' The second port object is created only when units use two distinct ports. It
-            ' opens ComPortName(2).
+            ' opens ComPortName(2) with the baud rate of its first unit.
             If ComPortName.Count > 1 Then
                 mChannel2 = New U360(Logger)
                 mChannel2.PortName = ComPortName(2)
+                mChannel2.BaudRate = Devices.Find(Function(d) d.channel = CHANNEL2).baudrate
+                mChannel2.ReadTimeout = mReadTimeout
+                mChannel2.Dtr = True
                 mChannel2.SetupPort()
                 mChannel2.Open()
                 Logger.LogEvent(NbsEventLogger.NBSEventLogger.LogType.NOTIFY, NbsEventLogger.NBSEventLogger.LogTargets.FILE, "Channel 2 comm object created.")
@@ -734,6 +742,9 @@ idexit:
         i = 0
         j = 0
 
+        ' One pass at a time: a caller that comes while another pass runs waits for it to end,
+        ' then queues and drains its own.
+        Threading.Monitor.Enter(UpdateTags)
         Try
             While i < Devices.Count
                 While j < Devices.Item(i).numloops
@@ -759,8 +770,7 @@ idexit:
                 i = i + 1
             End While
 
-            ' busy is shared. Whichever caller finds it clear drains the queue, and a caller
-            ' that finds it set only adds entries to UpdateTags for the next drain.
+            ' busy is shared and set while an entry of the queue is being handled.
             If Not busy Then
 
                 While UpdateTags.Count > 0
@@ -818,6 +828,8 @@ idexit:
             Logger.LogEvent(NbsEventLogger.NBSEventLogger.LogType.ERR, NbsEventLogger.NBSEventLogger.LogTargets.FILE, _
                             "SybetraOPC.RefreshTag: " & ex.Message())
             busy = False
+        Finally
+            Threading.Monitor.Exit(UpdateTags)
         End Try
 
         ' Returns the result of the last write handled, where True means it failed or was
