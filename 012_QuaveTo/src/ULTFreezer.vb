@@ -113,6 +113,8 @@ Public Class ULTFreezer
     Public Sub Close()
         ' close freezer communication
 
+        If mChannel1 IsNot Nothing Then mChannel1.Close()
+        If mChannel2 IsNot Nothing Then mChannel2.Close()
         mChannel1 = Nothing
         mChannel2 = Nothing
         UpdateTimer.Enabled = False
@@ -1107,6 +1109,8 @@ idexit:
                     End If
                 Case Else
                     strMsg = "None-1"
+                    ' No read for this tag: its value is an error, not an empty good one.
+                    comerror = True
 
             End Select
 
@@ -1134,10 +1138,11 @@ idexit:
                     End If
                 End If
 
-                ' The period goes back to the configured value after every read.
-                Devices.Item(curDevice).loops.Item(curLoop).TagUpdate(SCANTIME) = Devices.Item(curDevice).loops.Item(curLoop).TagUpdate(TEMPREFRESHTIMER)
+                ' The period goes back to the configured value after every good read; after a
+                ' failed one it stays lengthened.
+                If Not comerror Then Devices.Item(curDevice).loops.Item(curLoop).TagUpdate(SCANTIME) = Devices.Item(curDevice).loops.Item(curLoop).TagUpdate(TEMPREFRESHTIMER)
 
-                ' After a failed read the countdown restarts from the full period.
+                ' After a failed read the countdown restarts from the lengthened period.
                 If Devices.Item(curDevice).loops.Item(curLoop).TagUpdate(TAGERROR) Then
                     Devices.Item(curDevice).loops.Item(curLoop).TagUpdate(REFRESHTIME) = Devices.Item(curDevice).loops.Item(curLoop).TagUpdate(SCANTIME)
                     Devices.Item(curDevice).loops.Item(curLoop).TagUpdate(TAGERROR) = 0
