@@ -69,7 +69,7 @@ Module DalnoVanCfg
             Exit Sub
         End If
 
-        Dim reader As XmlTextReader
+        Dim reader As XmlTextReader = Nothing
         Try
             reader = New XmlTextReader(FileName)
             ' No resolver, so external DTDs and entities are not fetched.
@@ -143,8 +143,11 @@ Module DalnoVanCfg
                                         End If
                                         ' A loop is stored only when its writeable entry is read,
                                         ' so name and units must come before it. A name or units
-                                        ' not restated carry over from the previous loop.
-                                        Devices(nThisDev).AddLoop(nThisLoop, LoopName, tmpUnits, tmpWriteable)
+                                        ' not restated carry over from the previous loop. Loops
+                                        ' of a device not listed, or out of range, are skipped.
+                                        If (nThisDev >= 0) AndAlso (nThisDev < DalnoVanCfg.MAXDEVICES) AndAlso Devices(nThisDev) IsNot Nothing Then
+                                            Devices(nThisDev).AddLoop(nThisLoop, LoopName, tmpUnits, tmpWriteable)
+                                        End If
                                     End If
                                 End If
                             End If
@@ -177,12 +180,15 @@ Module DalnoVanCfg
             Loop
 
             reader.Close()
-        Catch
+        Catch ex As Exception
+            If reader IsNot Nothing Then reader.Close()
+            MsgBox("An error occurred while reading " & FileName & ": " & ex.Message, MsgBoxStyle.Critical, "XML File read error")
         End Try
+        ConfigFileVersion = version
 
         ' Any slot still empty, whether unlisted, out of range, or left after a parse error ended
-        ' the Try, gets a "none" entry. GetControllerByName reads every slot without a null check,
-        ' so ReadXMLFile must run first.
+        ' the Try (told in a message box), gets a "none" entry. GetControllerByName reads every
+        ' slot without a null check, so ReadXMLFile must run first.
         For i = 0 To MAXDEVICES - 1
             If Devices(i) Is Nothing Then
                 Devices(i) = New clsDalnoVanConfig("none")

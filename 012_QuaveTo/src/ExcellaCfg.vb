@@ -50,7 +50,7 @@ Module ExcellaCfg
     End Function
 
     Public Sub ReadXMLFile(ByVal FileName As String)
-        Dim reader As XmlTextReader
+        Dim reader As XmlTextReader = Nothing
         Dim CurName As String = ""
         Dim CurVersion As String = ""
         Dim CurDevice As Integer = 0
@@ -91,8 +91,8 @@ Module ExcellaCfg
                                         CurString = .Item(1)
                                         If (Left(CurString, 3) = "Dev") Then
                                             ' Device names are 1-based, so "Dev12" goes into slot
-                                            ' 11. A non-numeric suffix throws, and the empty Catch
-                                            ' ends parsing with the slots read so far.
+                                            ' 11. A non-numeric suffix throws, and the Catch ends
+                                            ' parsing with the slots read so far, in a message box.
                                             CurDevice = CInt(Right(CurString, Len(CurString) - 3)) - 1
                                             If (CurDevice >= 0 And CurDevice < MAXDEVICES) Then
                                                 Devices(CurDevice) = New clsExcellaConfig(.Item(1))
@@ -146,8 +146,11 @@ Module ExcellaCfg
                 Loop
                 .Close()
             End With
-        Catch
+        Catch ex As Exception
+            If reader IsNot Nothing Then reader.Close()
+            MsgBox("An error occurred while reading " & FileName & ": " & ex.Message, MsgBoxStyle.Critical, "XML File read error")
         End Try
+        ConfigFileVersion = CurVersion
         ' Slots not created from the file are filled with "none" configs, so every slot is
         ' non-null after this call and GetControllerByName can read each one.
         For i = 0 To MAXDEVICES - 1
