@@ -123,7 +123,7 @@ Public Class FreezerServerTests
     End Sub
 
     <Fact>
-    Public Sub Start_GroupedLoopWithUnitsFirstAndLast_PublishesItsUnitsAndTheNextFreezer()
+    Public Sub Start_GroupedLoopWithUnitsThenASecondPort_PublishesTheUnitsAndOpensThePortAtItsBaudRate()
         Devices("freezer=20 freezer=21")
         ' Freezer 1 has one loop, a group with units; Freezer 2 reads its model on a second port.
         Dim doc As XDocument = TwoFreezers()
@@ -139,6 +139,9 @@ Public Class FreezerServerTests
                 Assert.True(waitFor("Start: 0"))
                 Assert.True(waitFor("Freezer 1.Temp.Units = C (quality 192)"))
                 Assert.True(waitFor("Freezer 2.ID = U360 (quality 192)"))
+                Using stty As Process = Run("stty", "-F /dev/ttyUSB21 speed")
+                    Assert.Equal("9600", stty.StandardOutput.ReadToEnd().Trim())
+                End Using
             Finally
                 host.StandardInput.WriteLine()
                 host.WaitForExit()
