@@ -68,12 +68,12 @@ Public Class frmSearch
         ' SelectedIndex in code.
         TabControl1.ItemSize = New System.Drawing.Size(0, 1)
         Label1.Text = My.Resources.SearchWelcome
-        ' Restores the last chosen port when it still exists; otherwise the first port is chosen
-        ' and the saved index reset to 0.
+        ' Restores the last chosen port when it still exists; otherwise the first port, if any, is
+        ' chosen and the saved index reset to 0.
         If cmbPorts.Items.Count > SearchCommIndex Then
             cmbPorts.SelectedIndex = SearchCommIndex
         Else
-            cmbPorts.SelectedIndex = 0
+            If cmbPorts.Items.Count > 0 Then cmbPorts.SelectedIndex = 0
             SearchCommIndex = 0
         End If
         txtRngLow.Text = SearchLowID
@@ -165,10 +165,13 @@ Public Class frmSearch
                 Try
                     ' Text that is empty or not a number throws here and lands in the catch, which
                     ' shows the same message.
+                    ' Both bounds are checked, before the form switches to the running search.
                     Dim TestNum As Int16 = Convert.ToInt16(txtRngHigh.Text)
-                    If TestNum < 0 Or TestNum > 127 Then
+                    Dim TestLow As Int16 = Convert.ToInt16(txtRngLow.Text)
+                    If TestNum < 1 Or TestNum > 127 Or TestLow < 1 Or TestLow > 127 Then
                         MsgBox("Invalide device address: Range = 1 to 127.", MsgBoxStyle.Exclamation)
                         txtRngHigh.Text = SearchHighID
+                        txtRngLow.Text = SearchLowID
                         txtRngHigh.Focus()
                         mProcName = sProcedures.Pop
                         Exit Sub
@@ -176,6 +179,7 @@ Public Class frmSearch
                 Catch ex As Exception
                     MsgBox("Invalide device address: Range = 1 to 127.", MsgBoxStyle.Exclamation)
                     txtRngHigh.Text = SearchHighID
+                    txtRngLow.Text = SearchLowID
                     txtRngHigh.Focus()
                     Logger.LogEvent(LogType.ErrorMsg, 1, mModName & "." & mProcName & ":" & ex.Message)
                     mProcName = sProcedures.Pop()
@@ -364,8 +368,10 @@ Public Class frmSearch
                             ' The device goes into dFound whatever ValidateFoundController
                             ' returns, so a cancelled controller is still reported as found.
                             dFound.Add(mDevice)
-                            cnt = 3
                         End If
+                        ' A unit answering at 0, the unconfigured address, is not listed, but its
+                        ' address is done all the same.
+                        cnt = 3
                     Else
                         ' Closing, waiting 100 ms and reopening gives the next address a freshly
                         ' opened port after a failed read.
@@ -430,12 +436,14 @@ Public Class frmSearch
                 If dList.Item(cnt).mDevName <> "none" And dList.Item(cnt).mPort = mDevice.mPort And _
                     dList.Item(cnt).mID = mDevice.mID Then
                     'we already have this controller in our database.
+                    mProcName = sProcedures.Pop
                     Exit Sub
                 End If
             Next
             ' dList holds at most 30 devices; further controllers are found but not registered.
             If dList.Count >= 30 Then
                 'too many
+                mProcName = sProcedures.Pop
                 Exit Sub
             End If
 
