@@ -508,7 +508,8 @@ Public Class frmWizard
 
                         Else                'searching for all controllers
                             ' The search runs on a worker thread, with only Cancel left enabled.
-                            ' Exit Sub keeps the form open while it runs.
+                            ' Exit Sub keeps the form open while it runs; Timer1_Tick ends the
+                            ' wizard as Finish does once the search is over.
                             mbSearch = True
                             Me.cmdFinish.Enabled = False
                             Me.cmdNext.Enabled = False
@@ -531,7 +532,8 @@ Public Class frmWizard
                     ' Value before it is read.
                     For ii As Integer = 0 To DataGridView1.Rows.Count - 1
                         DataGridView1.CurrentCell = DataGridView1.Item(0, ii)
-                        strName = DataGridView1.CurrentCell.Value
+                        ' A cleared cell, with no value, reads as an empty name.
+                        strName = DataGridView1.CurrentCell.Value & ""
                         ' The limit is 9 characters. Finish stops at the first name that is too
                         ' long, and no row is written back until every row passes.
                         If strName.Length > 9 Then
@@ -548,8 +550,8 @@ Public Class frmWizard
                         ' in cmdNext_Click. It maps each row back to its loop even though only
                         ' UnitFlag loops are shown. Example: loops 3, 4 and 5 appear as rows 0, 1
                         ' and 2.
-                        dList1(mSelDevice).DevLoops(DataGridView1.Item(2, ii).Value).Name = DataGridView1.Item(0, ii).Value
-                        dList1(mSelDevice).DevLoops(DataGridView1.Item(2, ii).Value).Units = DataGridView1.Item(1, ii).Value
+                        dList1(mSelDevice).DevLoops(DataGridView1.Item(2, ii).Value).Name = DataGridView1.Item(0, ii).Value & ""
+                        dList1(mSelDevice).DevLoops(DataGridView1.Item(2, ii).Value).Units = DataGridView1.Item(1, ii).Value & ""
                     Next
 
                 Case 6
@@ -1208,11 +1210,18 @@ Public Class frmWizard
             ii = ii + 1
         Loop Until ii > 30
         'entire thread done 
+        ' A search that ran through, not cancelled, finishes the wizard.
+        If mbSearch Then mCancel = False
         mbSearch = False
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         Me.lblSrchStatus.Text = "Searching for Controller ID " + CStr(miSearchID) + " ..."
+        ' The search is over: the timer stops and the wizard closes.
+        If Not mbSearch Then
+            Timer1.Enabled = False
+            Me.Hide()
+        End If
     End Sub
 
     Private Sub txtIPAddr_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtIPAddr.TextChanged
