@@ -377,10 +377,10 @@ Public Class ClassXml
                     AddXMLItem(writer, CStr(nDevices), dList(i).mDevName)
                 End If
             Next
-            ' Pads up to key 30 with "none" so every key the reader asks for exists. For example,
-            ' with 4 devices, keys 5..30 are "none".
+            ' Pads up to key maxD (30, or 60 in mode ALL) with "none" so every key the reader asks
+            ' for exists. For example, with 4 devices, keys 5..30 are "none".
             If nDevices < maxD Then
-                For i = nDevices To 29
+                For i = nDevices To maxD - 1
                     AddXMLItem(writer, CStr(i + 1), "none")
                 Next
             End If
@@ -389,7 +389,7 @@ Public Class ClassXml
             AddXMLItem(writer, "comtimeout", "1000")
             writer.WriteComment("Maximum number of devices")
             ' The reader loops over exactly this many keys.
-            AddXMLItem(writer, "maxdevices", CStr(30))
+            AddXMLItem(writer, "maxdevices", CStr(maxD))
             writer.WriteEndElement()
         Catch Ex As Exception
             SybetraCfg.Logger.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.LogError, _
