@@ -137,8 +137,8 @@ Public Class clsExcellaDev : Implements IDisposable
 
     ''' <summary>
     ''' Setting only queues a command. mArSPs changes when the next RS poll reads the value back
-    ''' from the device. A value equal to the current set point queues nothing, and a newer value
-    ''' for the same loop overwrites one not yet sent.
+    ''' from the device. A value equal to the current set point queues nothing and drops a command
+    ''' of that loop not yet sent, and a newer value for the same loop overwrites one not yet sent.
     ''' </summary>
     Public Property SP(ByVal LpIndex As Integer) As Single
         Get
@@ -168,6 +168,8 @@ Public Class clsExcellaDev : Implements IDisposable
                         Case UVLamp
                             mArCmds(LpIndex) = "CU" & Str(value) & Chr(13)
                     End Select
+                Else
+                    mArCmds(LpIndex) = ""
                 End If
             End If
         End Set
@@ -307,6 +309,10 @@ Public Class clsExcellaDev : Implements IDisposable
                     Exit Try
                 End If
             Catch ex As Exception
+                ' A failed write (the adapter unplugged, say) is a failed exchange too; the pause
+                ' keeps the loop from spinning on a dead port.
+                miRetries += 1
+                Threading.Thread.Sleep(500)
             End Try
         End While
     End Sub
