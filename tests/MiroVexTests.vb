@@ -106,11 +106,12 @@ Public Class MiroVexTests
     ''' the dialogs still open are closed and the test fails.
     ''' </summary>
     Private Sub Press(ByVal button As String, ByVal ParamArray steps() As Func(Of Boolean))
-        Dim i As Integer = 0, ends As Date = Now.AddSeconds(60)
+        Dim i As Integer = 0, ends As Date = Now.AddSeconds(60), late As Boolean = False
         Dim t As New Timer With {.Interval = 200}
         AddHandler t.Tick, Sub()
                                If i < steps.Length AndAlso steps(i)() Then i += 1
                                If Now > ends Then
+                                   late = True
                                    For Each f As Form In Application.OpenForms
                                        If f IsNot mMain AndAlso f.Visible Then f.Hide()
                                    Next
@@ -121,6 +122,7 @@ Public Class MiroVexTests
         t.Stop()
         t.Dispose()
         Assert.Equal(steps.Length, i)
+        Assert.False(late, "A dialog was still open after 60 s.")
     End Sub
 
     Private Shared Function Row(ByVal list As ListView, ByVal i As Integer) As String
@@ -219,6 +221,22 @@ Public Class MiroVexTests
     End Sub
 
     <Fact>
+    Public Sub Wizard_UCSearchThatRunsThroughEndsTheWizard()
+        Dim list As ListView = Start(Freezer("Freezer 1", "1"))
+        ' The RS485 controller option, hidden on the first page; no controller answers on an
+        ' unplugged port, so each of the 30 IDs reads as none.
+        Press("cmdAdd", OnForm("frmWizard", Sub(f)
+                                                 Ctl(Of RadioButton)(f, "optUC").Checked = True
+                                                 Ctl(Of Button)(f, "cmdNext").PerformClick()
+                                                 Ctl(Of ComboBox)(f, "cmbPort").Text = "/dev/ttyUSB39"
+                                                 Ctl(Of Button)(f, "cmdNext").PerformClick()
+                                                 Ctl(Of RadioButton)(f, "optUCSearch").Checked = True
+                                                 Click(f, "cmdFinish")
+                                             End Sub))
+        Assert.Equal(1, list.Items.Count)
+    End Sub
+
+    <Fact>
     Public Sub Edit_RenamesAndSetsLoopNamesOfTheSelectedFreezer()
         Dim list As ListView = Start(Freezer("Freezer 1", "1"), Freezer("Freezer 2", "2"))
         list.Items(1).Selected = True
@@ -237,7 +255,11 @@ Public Class MiroVexTests
                                                  backTo = Ctl(Of TabControl)(f, "TabControl1").SelectedIndex
                                                  Ctl(Of Button)(f, "cmdNext").PerformClick()
                                                  setGrid(f, "Chamber10c")
-                                             End Sub), Answer(DialogResult.OK), OnForm("frmWizard", Sub(f) setGrid(f, "Chamber")))
+                                             End Sub), Answer(DialogResult.OK), OnForm("frmWizard", Sub(f)
+                                                                                                        ' A cleared name cell holds no value.
+                                                                                                        Ctl(Of DataGridView)(f, "DataGridView1").Item(0, 1).Value = Nothing
+                                                                                                        setGrid(f, "Chamber")
+                                                                                                    End Sub))
         Assert.Equal(3, backTo)
         Assert.Equal("Loop name cannot exceed 9 characters.", mMessages(0))
         Assert.Equal("Cold", list.Items(1).Text)
@@ -247,6 +269,7 @@ Public Class MiroVexTests
         x.ReadQuavovexXml(back)
         Assert.Equal("Temp C", back(0).DevLoops(1).Name & " " & back(0).DevLoops(1).Units)
         Assert.Equal("Chamber F", back(1).DevLoops(1).Name & " " & back(1).DevLoops(1).Units)
+        Assert.Equal("", back(1).DevLoops(2).Name)
     End Sub
 
     <Fact>
@@ -268,6 +291,28 @@ Public Class MiroVexTests
         Assert.Equal("Dev2", ini.GetXMLSection("DEVICELIST", "2"))
         Assert.Equal("6", ini.GetXMLSection("Dev2", "id"))
         Assert.Equal("12", ini.GetXMLSection("Dev2", "loopsperdevice"))
+    End Sub
+
+    <Fact>
+    Public Sub Search_RefusesAnAddressOutside1To127AndAnEmptyBound()
+        Start(Freezer("Freezer 1", "1"))
+        Dim range As Func(Of String, Func(Of Boolean)) = Function(low) OnForm("frmSearch", Sub(f)
+                                                                                              Ctl(Of ComboBox)(f, "cmbPorts").SelectedItem = FREEZERS
+                                                                                              Ctl(Of TextBox)(f, "txtRngLow").Text = low
+                                                                                              Click(f, "cmdSearch")
+                                                                                          End Sub)
+        Press("cmdSearch", range(""), Answer(DialogResult.OK), range("128"), Answer(DialogResult.OK), OnForm("frmSearch", Sub(f) Click(f, "cmdClose")))
+        Assert.Equal(Enumerable.Repeat("Invalide device address: Range = 1 to 127.", 2), mMessages)
+    End Sub
+
+    <Fact>
+    Public Sub Shaker_StatusTurnsBadWhenItsPortFails()
+        Using oShaker As New MiroVex.clsExcellaDev(SHAKER)
+            Assert.True(WaitFor(Function() oShaker.Status = "GOOD"))
+            ' The adapter is unplugged: writes to the port fail.
+            Devices("stop", "shaker=31")
+            Assert.True(WaitFor(Function() oShaker.Status = "BAD"))
+        End Using
     End Sub
 
 End Class
