@@ -2175,7 +2175,8 @@ Public Class frmSelLoops
 
     ''' <summary>
     ''' The capture is taken before the print dialog opens, so the dialog is not in the image.
-    ''' PD_PrintPage draws from memImage.
+    ''' PD_PrintPage draws from memImage, which is released once printed; a bitmap from Copy is left to
+    ''' the clipboard.
     ''' </summary>
     Private Sub btnPrt_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPrt.Click
         Dim memGraphics As Graphics
@@ -2202,6 +2203,8 @@ Public Class frmSelLoops
         End If
         PD.Dispose()
         PPD.Dispose()
+        memImage.Dispose()
+        memImage = Nothing
     End Sub
 
     Private Sub btnCls_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCls.Click
