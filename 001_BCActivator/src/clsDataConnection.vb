@@ -24,7 +24,6 @@ Public Class clsDataConnection
     Public Function GetDb(ByRef dt As DataTable, ByVal DBName As String, ByVal TableName As String) As String
         Dim mySqlDA As SqlDataAdapter
         Dim myConnection As SqlConnection = Nothing
-        Dim myRows As Integer
         Try
             myConnection = New SqlConnection(dataSource & ";Integrated security=True;database=" & DBName)
             myConnection.Open()
@@ -32,7 +31,7 @@ Public Class clsDataConnection
             mySqlDA.SelectCommand.CommandTimeout = 1000
             ' Rows are added to whatever dt already holds; a null dt throws, and its error
             ' text is returned.
-            myRows = mySqlDA.Fill(dt)
+            mySqlDA.Fill(dt)
             myConnection.Close()
             GetDb = "Success"
         Catch ex As Exception
@@ -51,7 +50,6 @@ Public Class clsDataConnection
         Dim myConnection As SqlConnection = Nothing
         Dim mySqlDA As SqlDataAdapter
         Dim mySqlCB As SqlCommandBuilder
-        Dim myRows As Integer
         Dim dtTemp As DataTable
         Try
             myConnection = New SqlConnection(dataSource & ";Integrated security=True;database=" & DBName)
@@ -64,7 +62,7 @@ Public Class clsDataConnection
             mySqlDA.Fill(dtTemp)
             ' Only rows of dt marked Added, Modified or Deleted are sent; the built update and
             ' delete commands need a primary key on the table.
-            myRows = mySqlDA.Update(dt)
+            mySqlDA.Update(dt)
             myConnection.Close()
             UpdateDb = "Success"
         Catch ex As Exception
