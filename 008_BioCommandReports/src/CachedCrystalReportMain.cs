@@ -39,11 +39,9 @@ namespace BioCommandReports {
         /// <param name="request">Request Context</param>
         /// <returns>Customized Cache Key or null</returns>
         public virtual string GetCustomizedCacheKey(RequestContext request) {
-            string key = null;
-
             // Always null, so the cache manager uses its own default key and the request is never
             // used.
-            return key;
+            return null;
         }
         #endregion
         
