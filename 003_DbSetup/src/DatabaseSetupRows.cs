@@ -99,9 +99,9 @@ namespace DbSetup
         {
             string columns = "EquipmentName, OPCServer, Description";
             SqlCommand myCommand = new SqlCommand();
-            myCommand.Parameters.AddWithValue("@EquipmentName", (object)equipment.EquipmentName ?? "");
-            myCommand.Parameters.AddWithValue("@OPCServer", (object)equipment.OPCServerName ?? "");
-            myCommand.Parameters.AddWithValue("@Description", (object)equipment.Description ?? "");
+            myCommand.Parameters.AddWithValue("@EquipmentName", equipment.EquipmentName ?? "");
+            myCommand.Parameters.AddWithValue("@OPCServer", equipment.OPCServerName ?? "");
+            myCommand.Parameters.AddWithValue("@Description", equipment.Description ?? "");
             if (databaseName == "RecipeDatabase")
             {
                 columns += ", RecipeID";
@@ -143,16 +143,16 @@ namespace DbSetup
         private SqlCommand LoopCommand(Loops loop, string databaseName)
         {
             SqlCommand myCommand = new SqlCommand();
-            myCommand.Parameters.AddWithValue("@UserName", (object)loop.UserName ?? "");
-            myCommand.Parameters.AddWithValue("@LoopName", (object)loop.LoopName ?? "");
-            myCommand.Parameters.AddWithValue("@AliasName", (object)loop.AliasName ?? "");
+            myCommand.Parameters.AddWithValue("@UserName", loop.UserName ?? "");
+            myCommand.Parameters.AddWithValue("@LoopName", loop.LoopName ?? "");
+            myCommand.Parameters.AddWithValue("@AliasName", loop.AliasName ?? "");
             myCommand.Parameters.AddWithValue("@EquipmentID", (object)loop.EquipmentID ?? DBNull.Value);
             myCommand.Parameters.AddWithValue("@InitialSetpoint", (object)loop.InitialSetpoint ?? DBNull.Value);
-            myCommand.Parameters.AddWithValue("@OPCServerTagIDSP", (object)loop.OPCServerTagSP ?? "");
-            myCommand.Parameters.AddWithValue("@OPCServerTagIDPV", (object)loop.OPCServerTagPV ?? "");
-            myCommand.Parameters.AddWithValue("@OPCServerTagIDOUT", (object)loop.OPCServerTagOUT ?? "");
-            myCommand.Parameters.AddWithValue("@OPCServerTagIDMODE", (object)loop.OPCServerTagMODE ?? "");
-            myCommand.Parameters.AddWithValue("@OPCServerTagIDUNITS", (object)loop.OPCServerTagUNITS ?? "");
+            myCommand.Parameters.AddWithValue("@OPCServerTagIDSP", loop.OPCServerTagSP ?? "");
+            myCommand.Parameters.AddWithValue("@OPCServerTagIDPV", loop.OPCServerTagPV ?? "");
+            myCommand.Parameters.AddWithValue("@OPCServerTagIDOUT", loop.OPCServerTagOUT ?? "");
+            myCommand.Parameters.AddWithValue("@OPCServerTagIDMODE", loop.OPCServerTagMODE ?? "");
+            myCommand.Parameters.AddWithValue("@OPCServerTagIDUNITS", loop.OPCServerTagUNITS ?? "");
             myCommand.Parameters.AddWithValue("@InActive", loop.InActive);
             myCommand.Parameters.AddWithValue("@LoopShutdownable", loop.LoopShutdownable);
             myCommand.Parameters.AddWithValue("@LoopShutdown", loop.LoopShutdown);
