@@ -1,7 +1,5 @@
 Imports OPCDA.NET
-Imports OPCAE.NET
 Imports QuavovexEventLogger.QUAVOVEXEventLogger
-Imports DataTypes
 Imports System.Threading
 Imports DbSetup
 Imports System.Reflection
