@@ -476,7 +476,7 @@ Public Class frmAsgnEq
 
     Private Sub BrowseOPCServer(ByVal Server As String, ByVal Node As TreeNode)
 
-        Dim ErrString As Integer
+        Dim hr As Integer
         Dim ServerStatus As SERVERSTATUS = Nothing
 
         Me.Cursor = Cursors.WaitCursor
@@ -493,14 +493,14 @@ Public Class frmAsgnEq
 
         Try
             moOPC = New OpcServer
-            ErrString = moOPC.Connect(Server)
+            hr = moOPC.Connect(Server)
             ' Connect, GetStatus and CreateTree return an HRESULT. A failure leaves moOPC Nothing
             ' and the node untouched.
-            If HRESULTS.Failed(ErrString) Then
+            If HRESULTS.Failed(hr) Then
                 Me.Cursor = Cursors.Arrow
-                MsgBox("Error " & ErrString.ToString & " at connection to server.", 0, "QUAVOVEX OPC Browser")
+                MsgBox("Error " & hr.ToString & " at connection to server.", 0, "QUAVOVEX OPC Browser")
                 If Not (moErrLog Is Nothing) Then
-                    moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseOPCServer - " & ErrString.ToString)
+                    moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseOPCServer - " & hr.ToString)
                 End If
                 moOPC = Nothing
                 Exit Sub
@@ -513,12 +513,12 @@ Public Class frmAsgnEq
             Exit Sub
         End Try
 
-        ErrString = moOPC.GetStatus(ServerStatus)
-        If HRESULTS.Failed(ErrString) Then
+        hr = moOPC.GetStatus(ServerStatus)
+        If HRESULTS.Failed(hr) Then
             Me.Cursor = Cursors.Arrow
-            MsgBox("Error " & ErrString.ToString & " at GetStatus.", 0, "QUAVOVEX OPC Browser")
+            MsgBox("Error " & hr.ToString & " at GetStatus.", 0, "QUAVOVEX OPC Browser")
             If Not (moErrLog Is Nothing) Then
-                moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseOPCServer get status - " & ErrString.ToString)
+                moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseOPCServer get status - " & hr.ToString)
             End If
             moOPC.Disconnect()
             moOPC = Nothing
@@ -529,12 +529,12 @@ Public Class frmAsgnEq
             ' Children are replaced only after the server answers GetStatus.
             Node.Nodes.Clear()
             moItemTree = New BrowseTree(moOPC)
-            ErrString = moItemTree.CreateTree()
-            If HRESULTS.Failed(ErrString) Then
+            hr = moItemTree.CreateTree()
+            If HRESULTS.Failed(hr) Then
                 Me.Cursor = Cursors.Arrow
-                MsgBox("Error " & ErrString.ToString & " at browsing the server.", 0, "QUAVOVEX OPC Browser")
+                MsgBox("Error " & hr.ToString & " at browsing the server.", 0, "QUAVOVEX OPC Browser")
                 If Not (moErrLog Is Nothing) Then
-                    moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseOPCServer refresh tree - " & ErrString.ToString)
+                    moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseOPCServer refresh tree - " & hr.ToString)
                 End If
                 Exit Sub
             End If
@@ -551,7 +551,7 @@ Public Class frmAsgnEq
     Private Sub BrowseNetServer(ByVal Machine As String, ByVal Server As String, ByVal Node As TreeNode)
         'Server contains only the server name
 
-        Dim ErrString As Integer
+        Dim hr As Integer
         Dim ServerStatus As SERVERSTATUS = Nothing
 
         Me.Cursor = Cursors.WaitCursor
@@ -566,11 +566,11 @@ Public Class frmAsgnEq
 
         Try
             moOPC = New OpcServer
-            ErrString = moOPC.Connect(Machine, Server)
-            If HRESULTS.Failed(ErrString) Then
+            hr = moOPC.Connect(Machine, Server)
+            If HRESULTS.Failed(hr) Then
                 Me.Cursor = Cursors.Arrow
-                MsgBox("Error " & ErrString.ToString & " at connection to server.", 0, "QUAVOVEX net OPC Browser")
-                If Not moErrLog Is Nothing Then moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseNetServer - " & ErrString.ToString)
+                MsgBox("Error " & hr.ToString & " at connection to server.", 0, "QUAVOVEX net OPC Browser")
+                If Not moErrLog Is Nothing Then moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseNetServer - " & hr.ToString)
                 moOPC = Nothing
                 Exit Sub
             End If
@@ -581,11 +581,11 @@ Public Class frmAsgnEq
             moOPC = Nothing
             Exit Sub
         End Try
-        ErrString = moOPC.GetStatus(ServerStatus)
-        If HRESULTS.Failed(ErrString) Then
+        hr = moOPC.GetStatus(ServerStatus)
+        If HRESULTS.Failed(hr) Then
             Me.Cursor = Cursors.Arrow
-            MsgBox("Error " & ErrString.ToString & " at GetStatus.", 0, "QUAVOVEX net OPC Browser")
-            If Not moErrLog Is Nothing Then moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseNetServer get status - " & ErrString.ToString)
+            MsgBox("Error " & hr.ToString & " at GetStatus.", 0, "QUAVOVEX net OPC Browser")
+            If Not moErrLog Is Nothing Then moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseNetServer get status - " & hr.ToString)
             moOPC.Disconnect()
             moOPC = Nothing
             Exit Sub
@@ -593,11 +593,11 @@ Public Class frmAsgnEq
         Try
             Node.Nodes.Clear()
             moItemTree = New BrowseTree(moOPC)
-            ErrString = moItemTree.CreateTree()
-            If HRESULTS.Failed(ErrString) Then
+            hr = moItemTree.CreateTree()
+            If HRESULTS.Failed(hr) Then
                 Me.Cursor = Cursors.Arrow
-                MsgBox("Error " & ErrString.ToString & " at browsing the server.", 0, "QUAVOVEX net OPC Browser")
-                If Not moErrLog Is Nothing Then moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseNetServer refresh tree - " & ErrString.ToString)
+                MsgBox("Error " & hr.ToString & " at browsing the server.", 0, "QUAVOVEX net OPC Browser")
+                If Not moErrLog Is Nothing Then moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseNetServer refresh tree - " & hr.ToString)
                 Exit Sub
             End If
             If Not moItemTree.Root Is Nothing Then
@@ -614,7 +614,7 @@ Public Class frmAsgnEq
     Private Sub BrowseQUAVOVEXServer(ByVal Server As String, ByVal Node As TreeNode)
         'Server contains only the server name
 
-        Dim ErrString As Integer
+        Dim hr As Integer
         Dim ServerStatus As SERVERSTATUS = Nothing
 
         Me.Cursor = Cursors.WaitCursor
@@ -629,12 +629,12 @@ Public Class frmAsgnEq
 
         Try
             moOPC = New OpcServer
-            ErrString = moOPC.Connect(Server)
-            If HRESULTS.Failed(ErrString) Then
+            hr = moOPC.Connect(Server)
+            If HRESULTS.Failed(hr) Then
                 Me.Cursor = Cursors.Arrow
-                MsgBox("Error " & ErrString.ToString & " at connection to server.", 0, "QUAVOVEX OPC Browser")
+                MsgBox("Error " & hr.ToString & " at connection to server.", 0, "QUAVOVEX OPC Browser")
                 If Not (moErrLog Is Nothing) Then
-                    moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseQUAVOVEXServer connecting - " & ErrString.ToString)
+                    moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseQUAVOVEXServer connecting - " & hr.ToString)
                 End If
                 moOPC = Nothing
                 Exit Sub
@@ -647,12 +647,12 @@ Public Class frmAsgnEq
             Exit Sub
         End Try
 
-        ErrString = moOPC.GetStatus(ServerStatus)
-        If HRESULTS.Failed(ErrString) Then
+        hr = moOPC.GetStatus(ServerStatus)
+        If HRESULTS.Failed(hr) Then
             Me.Cursor = Cursors.Arrow
-            MsgBox("Error " & ErrString.ToString & " at GetStatus.", 0, "QUAVOVEX OPC Browser")
+            MsgBox("Error " & hr.ToString & " at GetStatus.", 0, "QUAVOVEX OPC Browser")
             If Not (moErrLog Is Nothing) Then
-                moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseQUAVOVEXServer get status - " & ErrString.ToString)
+                moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseQUAVOVEXServer get status - " & hr.ToString)
             End If
             moOPC.Disconnect()
             moOPC = Nothing
@@ -662,12 +662,12 @@ Public Class frmAsgnEq
         Try
             Node.Nodes.Clear()
             moItemTree = New BrowseTree(moOPC)
-            ErrString = moItemTree.CreateTree()
-            If HRESULTS.Failed(ErrString) Then
+            hr = moItemTree.CreateTree()
+            If HRESULTS.Failed(hr) Then
                 Me.Cursor = Cursors.Arrow
-                MsgBox("Error " & ErrString.ToString & " at browsing the server.", 0, "QUAVOVEX OPC Browser")
+                MsgBox("Error " & hr.ToString & " at browsing the server.", 0, "QUAVOVEX OPC Browser")
                 If Not (moErrLog Is Nothing) Then
-                    moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseQUAVOVEXServer refresh tree - " & ErrString.ToString)
+                    moErrLog.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.ErrorMsg, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.LogFileOnly, "Error in frmSelLoop.BrowseQUAVOVEXServer refresh tree - " & hr.ToString)
                 End If
                 Exit Sub
             End If
