@@ -1035,9 +1035,9 @@ Public Class frmAsgnEq
     End Sub
 
     Private Sub SaveLoopAssignments()
-        Dim SqlInfo As DbSetup.Loops
+        Dim LoopItem As DbSetup.Loops
         Dim Loop0 As Integer
-        Dim myItem As DbSetup.SqlInformation
+        Dim SqlResult As DbSetup.SqlInformation
         For Loop0 = 0 To dgvLoops.RowCount - 1
             ' The LoopName cell colour is the only record of which rows were assigned in this
             ' window. Only PaleGreen rows are saved, so changing the colours set in
@@ -1049,27 +1049,27 @@ Public Class frmAsgnEq
                     ' example a DBNull in a Boolean column, is reported and the remaining rows
                     ' still save.
                     Try
-                        SqlInfo = New DbSetup.Loops
-                        SqlInfo.LoopID = CType(dgvLoops.Rows(Loop0).Cells("LoopID").Value, Decimal)
-                        SqlInfo.RecipeID = CType(dgvLoops.Rows(Loop0).Cells("RecipeID").Value, Decimal)
-                        SqlInfo.LoopName = CType(dgvLoops.Rows(Loop0).Cells("LoopName").Value, String)
-                        SqlInfo.AliasName = CType(dgvLoops.Rows(Loop0).Cells("AliasName").Value, String)
-                        SqlInfo.EquipmentID = dgvLoops.Rows(Loop0).Cells("EquipmentID").Value
-                        SqlInfo.OPCServerTagMODE = CType(dgvLoops.Rows(Loop0).Cells("OPCServerTagIDMODE").Value, String)
-                        SqlInfo.OPCServerTagOUT = CType(dgvLoops.Rows(Loop0).Cells("OPCServerTagIDOUT").Value, String)
-                        SqlInfo.OPCServerTagPV = CType(dgvLoops.Rows(Loop0).Cells("OPCServerTagIDPV").Value, String)
-                        SqlInfo.OPCServerTagSP = CType(dgvLoops.Rows(Loop0).Cells("OPCServerTagIDSP").Value, String)
-                        SqlInfo.OPCServerTagUNITS = CType(dgvLoops.Rows(Loop0).Cells("OPCServerTagIDUNITS").Value, String)
-                        SqlInfo.InActive = CType(dgvLoops.Rows(Loop0).Cells("InActive").Value, Boolean)
+                        LoopItem = New DbSetup.Loops
+                        LoopItem.LoopID = CType(dgvLoops.Rows(Loop0).Cells("LoopID").Value, Decimal)
+                        LoopItem.RecipeID = CType(dgvLoops.Rows(Loop0).Cells("RecipeID").Value, Decimal)
+                        LoopItem.LoopName = CType(dgvLoops.Rows(Loop0).Cells("LoopName").Value, String)
+                        LoopItem.AliasName = CType(dgvLoops.Rows(Loop0).Cells("AliasName").Value, String)
+                        LoopItem.EquipmentID = dgvLoops.Rows(Loop0).Cells("EquipmentID").Value
+                        LoopItem.OPCServerTagMODE = CType(dgvLoops.Rows(Loop0).Cells("OPCServerTagIDMODE").Value, String)
+                        LoopItem.OPCServerTagOUT = CType(dgvLoops.Rows(Loop0).Cells("OPCServerTagIDOUT").Value, String)
+                        LoopItem.OPCServerTagPV = CType(dgvLoops.Rows(Loop0).Cells("OPCServerTagIDPV").Value, String)
+                        LoopItem.OPCServerTagSP = CType(dgvLoops.Rows(Loop0).Cells("OPCServerTagIDSP").Value, String)
+                        LoopItem.OPCServerTagUNITS = CType(dgvLoops.Rows(Loop0).Cells("OPCServerTagIDUNITS").Value, String)
+                        LoopItem.InActive = CType(dgvLoops.Rows(Loop0).Cells("InActive").Value, Boolean)
                         ' A DBNull setpoint leaves InitialSetpoint at the DbSetup.Loops default.
                         If IsDBNull(dgvLoops.Rows(Loop0).Cells("InitialSetpoint").Value) = False Then
-                            SqlInfo.InitialSetpoint = dgvLoops.Rows(Loop0).Cells("InitialSetpoint").Value
+                            LoopItem.InitialSetpoint = dgvLoops.Rows(Loop0).Cells("InitialSetpoint").Value
                         End If
-                        SqlInfo.LoopShutdown = CType(dgvLoops.Rows(Loop0).Cells("LoopShutdown").Value, Boolean)
-                        SqlInfo.LoopShutdownable = CType(dgvLoops.Rows(Loop0).Cells("LoopShutdownable").Value, Boolean)
-                        SqlInfo.UserName = CType(dgvLoops.Rows(Loop0).Cells("UserName").Value, String)
+                        LoopItem.LoopShutdown = CType(dgvLoops.Rows(Loop0).Cells("LoopShutdown").Value, Boolean)
+                        LoopItem.LoopShutdownable = CType(dgvLoops.Rows(Loop0).Cells("LoopShutdownable").Value, Boolean)
+                        LoopItem.UserName = CType(dgvLoops.Rows(Loop0).Cells("UserName").Value, String)
 
-                        myItem = moDB.UpdateDb(SqlInfo, "RecipeDatabase", "Loops")
+                        SqlResult = moDB.UpdateDb(LoopItem, "RecipeDatabase", "Loops")
                     Catch ex As Exception
                         MsgBox(ex.ToString)
                     End Try
