@@ -357,14 +357,14 @@ Public Class frmAsgnEq
         ElseIf e.Node.FullPath = "Network Servers\" + MyNodeText Then
             Dim MyNode As TreeNode
             Try
-                Dim macNode As OpcServerBrowser = New OpcServerBrowser(MyNodeText)
-                Dim machines() As String = Nothing
-                macNode.GetServerList(machines)
-                Array.Sort(machines)
+                Dim MachineBrowser As OpcServerBrowser = New OpcServerBrowser(MyNodeText)
+                Dim MachineServers() As String = Nothing
+                MachineBrowser.GetServerList(MachineServers)
+                Array.Sort(MachineServers)
                 e.Node.Nodes.Clear()
                 Dim Loop0 As Integer
-                For Loop0 = 0 To UBound(machines)
-                    MyNode = e.Node.Nodes.Add(machines(Loop0))
+                For Loop0 = 0 To UBound(MachineServers)
+                    MyNode = e.Node.Nodes.Add(MachineServers(Loop0))
                     MyNode.ImageIndex = 11
                     MyNode.SelectedImageIndex = 11
                     MyNode.Nodes.Add(msNoItems)
