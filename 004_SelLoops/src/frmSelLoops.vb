@@ -647,7 +647,7 @@ Public Class frmSelLoops
                         ' For example, 3725 s gives 62 min and 5 s, then 1 h 2 min, shown as
                         ' "1:02:05". Hours are not wrapped at 24.
                         TotalSecs = DateDiff(DateInterval.Second, mdBatchStartTime, Now)
-                        Dim TotMins As Long = CLng(TotalSecs \ 60)
+                        Dim TotMins As Long = TotalSecs \ 60
                         Dim Secs As Long = TotalSecs Mod 60
                         Dim Hrs As Long = TotMins \ 60
                         Dim Mins As Long = TotMins Mod 60
@@ -1509,7 +1509,7 @@ Public Class frmSelLoops
                         ' show an error message and change val to 0 ' default numbers
                         MsgBox("Only numeric characters and decimal separators are valid in this field.", , "BioCommand Loop Setup")
                         If IsDBNull(prevCellValue) Then
-                            e.Value = CObj(0.0)
+                            e.Value = 0.0
                         Else
                             e.Value = prevCellValue
                         End If
