@@ -1745,7 +1745,6 @@ Public Class frmSelLoops
         Dim sEqipment As String
         Dim iLoc As Integer
         Dim tempServer As String
-        Dim lpName As String
         Dim oRefEv As ChildFormEventArgs
 
         If ((txtLpName.Text = "") Or (txtPV.Text = "")) Or GroupBox2.Tag = "" Then
@@ -1755,7 +1754,6 @@ Public Class frmSelLoops
         Cursor = Cursors.WaitCursor
 
         Try
-            lpName = txtLpName.Text
             tempServer = CStr(GroupBox2.Tag)
             ' The equipment name is the PV item up to its first dot, so "Dev1.Temp.PV" gives
             ' "Dev1". A PV with no dot, or with a leading dot, is used whole.
