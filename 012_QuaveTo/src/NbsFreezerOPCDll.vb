@@ -1,5 +1,4 @@
 Imports NSSTSOPCServer.NSOPCItemsAndGroups
-Imports ACSCMSGLib.ENVCARLib
 
 Public Class DEVICEHANDLE
     Public DeviceIndex As Integer
