@@ -534,7 +534,7 @@ idexit:
                         ' The group entry gets an Items slot and a DevHandle but no AddItem,
                         ' so no tag is published for it. Its Index stays -1.
                         Items(counteritems) = New ItemDef(Devices.Item(j).loops.Item(i).name & _
-                                                            "-" & j.ToString.ToString, "")
+                                                            "-" & j.ToString, "")
 
                         tmpitem.DeviceIndex = j
 
@@ -557,7 +557,7 @@ idexit:
                             Dim tmpitms As New DEVICEHANDLE
                             Items(counteritems) = New ItemDef(Devices.Item(j).loops.Item(ii).name & _
                                                                 "." & Devices.Item(j).loops.Item(i).name & _
-                                                                "-" & j.ToString.ToString, "")
+                                                                "-" & j.ToString, "")
 
                             ' Subitem tags are named device.group.subitem.
                             AddItem(counteritems, Devices.Item(j).name & "." & DEVName & "." & _
@@ -610,7 +610,7 @@ idexit:
                             Dim DEVName As String = Devices.Item(j).loops.Item(i).name
                             Dim tmpunitpv As New DEVICEHANDLE
                             Items(counteritems) = New ItemDef(Devices.Item(j).loops.Item(i).name & _
-                                                            "-" & j.ToString.ToString, "")
+                                                            "-" & j.ToString, "")
 
                             ' Units for a writable loop go under a ".SP" tag with access 3,
                             ' and a read-only loop's value goes under ".PV" with access 1. The
@@ -633,7 +633,7 @@ idexit:
                             counteritems = counteritems + 1
                             ' UnitIndex becomes the slot of the units item created next.
                             Devices.Item(j).loops.Item(i).UnitIndex = counteritems
-                            Items(counteritems) = New ItemDef(DEVName & ".Units" & "-" & j.ToString.ToString, "")
+                            Items(counteritems) = New ItemDef(DEVName & ".Units" & "-" & j.ToString, "")
 
                             AddItem(counteritems, Devices.Item(j).name & "." & DEVName & _
                                         ".Units", 1, Items(counteritems).Value, 64, DateTime.Now, 1000)
