@@ -962,14 +962,14 @@ idexit:
     ''' Reads one value from a unit and publishes it with its quality. It then resets that
     ''' loop's countdown state.
     ''' </summary>
-    Private Sub RefreshTagItem(ByVal mChannel As Integer, ByVal curDevice As Integer, ByVal curLoop As Integer, ByVal tag As Integer)
+    Private Sub RefreshTagItem(ByVal curChannel As Integer, ByVal curDevice As Integer, ByVal curLoop As Integer, ByVal tag As Integer)
         ' read tag request
         Dim comerror As Boolean
         Dim value As String = ""
         Dim i As Integer
 
         ' A unit's address and echo setting are loaded into the port object before each read.
-        If mChannel = 2 AndAlso mChannel2 IsNot Nothing Then
+        If curChannel = 2 AndAlso mChannel2 IsNot Nothing Then
             mChannel2.DevAddress = Devices.Item(curDevice).ID
             mChannel2.Echo = Devices.Item(curDevice).echo
         Else
@@ -981,7 +981,7 @@ idexit:
         Try
             Select Case tag
                 Case 1 ' model
-                    If mChannel = 1 Then
+                    If curChannel = 1 Then
                         value = mChannel1.ReadID()
                         comerror = mChannel1.COMError
                     Else
@@ -989,7 +989,7 @@ idexit:
                         comerror = mChannel2.COMError
                     End If
                 Case 2 ' firmware
-                    If mChannel = 1 Then
+                    If curChannel = 1 Then
                         value = mChannel1.ReadFirmware()
                         comerror = mChannel1.COMError
                     Else
@@ -997,7 +997,7 @@ idexit:
                         comerror = mChannel2.COMError
                     End If
                 Case 3 ' serial number
-                    If mChannel = 1 Then
+                    If curChannel = 1 Then
                         value = mChannel1.ReadSerialNumber()
                         comerror = mChannel1.COMError
                     Else
@@ -1005,7 +1005,7 @@ idexit:
                         comerror = mChannel2.COMError
                     End If
                 Case 4 ' probe 2
-                    If mChannel = 1 Then
+                    If curChannel = 1 Then
                         value = mChannel1.ReadProbe2()
                         comerror = mChannel1.COMError
                     Else
@@ -1014,7 +1014,7 @@ idexit:
                     End If
 
                 Case 5
-                    If mChannel = 1 Then
+                    If curChannel = 1 Then
                         value = mChannel1.ReadProbe3()
                         comerror = mChannel1.COMError
                     Else
@@ -1022,7 +1022,7 @@ idexit:
                         comerror = mChannel2.COMError
                     End If
                 Case 6 ' fault
-                    If mChannel = 1 Then
+                    If curChannel = 1 Then
                         value = mChannel1.ReadFault()
                         comerror = mChannel1.COMError
                     Else
@@ -1031,7 +1031,7 @@ idexit:
                     End If
 
                 Case 8
-                    If mChannel = 1 Then
+                    If curChannel = 1 Then
                         value = mChannel1.ReadProcessVariable()
                         comerror = mChannel1.COMError
                     Else
@@ -1053,7 +1053,7 @@ idexit:
                     End If
 
                 Case 9
-                    If mChannel = 1 Then
+                    If curChannel = 1 Then
                         value = mChannel1.Setpoint
                         comerror = mChannel1.COMError
                     Else
@@ -1063,7 +1063,7 @@ idexit:
 
                 Case 11 ' alarm high thresholds - 11
 
-                    If mChannel = 1 Then
+                    If curChannel = 1 Then
                         value = mChannel1.AlarmHigh()
                         comerror = mChannel1.COMError
                     Else
@@ -1072,7 +1072,7 @@ idexit:
                     End If
 
                 Case 14 ' alarm low thresholds - 14
-                    If mChannel = 1 Then
+                    If curChannel = 1 Then
                         value = mChannel1.AlarmLow()
                         comerror = mChannel1.COMError
                     Else
@@ -1081,7 +1081,7 @@ idexit:
                     End If
 
                 Case 12
-                    If mChannel = 1 Then
+                    If curChannel = 1 Then
                         value = mChannel1.Mode()
                         comerror = mChannel1.COMError
 
@@ -1091,7 +1091,7 @@ idexit:
                     End If
 
                 Case 16
-                    If mChannel = 1 Then
+                    If curChannel = 1 Then
                         value = mChannel1.AmbientTemperature
                         comerror = mChannel1.COMError
                     Else
@@ -1100,7 +1100,7 @@ idexit:
                     End If
 
                 Case 15
-                    If mChannel = 1 Then
+                    If curChannel = 1 Then
                         value = mChannel1.DoorStatus()
                         comerror = mChannel1.COMError
                     Else
