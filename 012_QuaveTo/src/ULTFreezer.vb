@@ -847,7 +847,7 @@ idexit:
     Private Function UpdateSetpoints(ByVal iItemIndex As Integer, ByVal sValue As String) As Boolean
         Dim icmdtoupdate As Integer
         Dim idevicetoupdate As Integer
-        Dim l_channel As Integer = 1
+        Dim l_channel As Integer = CHANNEL1
 
         UpdateSetpoints = False
 
@@ -857,7 +857,7 @@ idexit:
             l_channel = Devices.Item(idevicetoupdate).channel
 
             ' Any channel other than 1 goes to the second port.
-            If l_channel = 1 Then
+            If l_channel = CHANNEL1 Then
                 ' Several units share one port, so the target address and echo setting are set
                 ' before every command.
                 mChannel1.DevAddress = Devices.Item(idevicetoupdate).ID
@@ -874,7 +874,7 @@ idexit:
             ' alarm low. Any other tag is reported as a failure.
             Select Case icmdtoupdate
                 Case 9
-                    If l_channel = 1 Then
+                    If l_channel = CHANNEL1 Then
                         mChannel1.Setpoint = sValue
                         UpdateSetpoints = mChannel1.ComError
                     Else
@@ -883,7 +883,7 @@ idexit:
                     End If
 
                 Case 11
-                    If l_channel = 1 Then
+                    If l_channel = CHANNEL1 Then
                         mChannel1.AlarmHigh = sValue
                         UpdateSetpoints = mChannel1.ComError
                     Else
@@ -892,7 +892,7 @@ idexit:
                     End If
 
                 Case 12
-                    If l_channel = 1 Then
+                    If l_channel = CHANNEL1 Then
                         mChannel1.Mode = sValue
                         UpdateSetpoints = mChannel1.ComError
                     Else
@@ -900,7 +900,7 @@ idexit:
                         UpdateSetpoints = mChannel2.ComError
                     End If
                 Case 13
-                    If l_channel = 1 Then
+                    If l_channel = CHANNEL1 Then
                         mChannel1.Address = Convert.ToInt16(sValue)
                         UpdateSetpoints = mChannel1.ComError
                     Else
@@ -908,7 +908,7 @@ idexit:
                         UpdateSetpoints = mChannel2.ComError
                     End If
                 Case 14
-                    If l_channel = 1 Then
+                    If l_channel = CHANNEL1 Then
                         mChannel1.AlarmLow = sValue
                         UpdateSetpoints = mChannel1.ComError
                     Else
@@ -969,7 +969,7 @@ idexit:
         Dim i As Integer
 
         ' A unit's address and echo setting are loaded into the port object before each read.
-        If curChannel = 2 AndAlso mChannel2 IsNot Nothing Then
+        If curChannel = CHANNEL2 AndAlso mChannel2 IsNot Nothing Then
             mChannel2.DevAddress = Devices.Item(curDevice).ID
             mChannel2.Echo = Devices.Item(curDevice).echo
         Else
@@ -981,7 +981,7 @@ idexit:
         Try
             Select Case tag
                 Case 1 ' model
-                    If curChannel = 1 Then
+                    If curChannel = CHANNEL1 Then
                         value = mChannel1.ReadID()
                         comerror = mChannel1.COMError
                     Else
@@ -989,7 +989,7 @@ idexit:
                         comerror = mChannel2.COMError
                     End If
                 Case 2 ' firmware
-                    If curChannel = 1 Then
+                    If curChannel = CHANNEL1 Then
                         value = mChannel1.ReadFirmware()
                         comerror = mChannel1.COMError
                     Else
@@ -997,7 +997,7 @@ idexit:
                         comerror = mChannel2.COMError
                     End If
                 Case 3 ' serial number
-                    If curChannel = 1 Then
+                    If curChannel = CHANNEL1 Then
                         value = mChannel1.ReadSerialNumber()
                         comerror = mChannel1.COMError
                     Else
@@ -1005,7 +1005,7 @@ idexit:
                         comerror = mChannel2.COMError
                     End If
                 Case 4 ' probe 2
-                    If curChannel = 1 Then
+                    If curChannel = CHANNEL1 Then
                         value = mChannel1.ReadProbe2()
                         comerror = mChannel1.COMError
                     Else
@@ -1014,7 +1014,7 @@ idexit:
                     End If
 
                 Case 5
-                    If curChannel = 1 Then
+                    If curChannel = CHANNEL1 Then
                         value = mChannel1.ReadProbe3()
                         comerror = mChannel1.COMError
                     Else
@@ -1022,7 +1022,7 @@ idexit:
                         comerror = mChannel2.COMError
                     End If
                 Case 6 ' fault
-                    If curChannel = 1 Then
+                    If curChannel = CHANNEL1 Then
                         value = mChannel1.ReadFault()
                         comerror = mChannel1.COMError
                     Else
@@ -1031,7 +1031,7 @@ idexit:
                     End If
 
                 Case 8
-                    If curChannel = 1 Then
+                    If curChannel = CHANNEL1 Then
                         value = mChannel1.ReadProcessVariable()
                         comerror = mChannel1.COMError
                     Else
@@ -1053,7 +1053,7 @@ idexit:
                     End If
 
                 Case 9
-                    If curChannel = 1 Then
+                    If curChannel = CHANNEL1 Then
                         value = mChannel1.Setpoint
                         comerror = mChannel1.COMError
                     Else
@@ -1063,7 +1063,7 @@ idexit:
 
                 Case 11 ' alarm high thresholds - 11
 
-                    If curChannel = 1 Then
+                    If curChannel = CHANNEL1 Then
                         value = mChannel1.AlarmHigh()
                         comerror = mChannel1.COMError
                     Else
@@ -1072,7 +1072,7 @@ idexit:
                     End If
 
                 Case 14 ' alarm low thresholds - 14
-                    If curChannel = 1 Then
+                    If curChannel = CHANNEL1 Then
                         value = mChannel1.AlarmLow()
                         comerror = mChannel1.COMError
                     Else
@@ -1081,7 +1081,7 @@ idexit:
                     End If
 
                 Case 12
-                    If curChannel = 1 Then
+                    If curChannel = CHANNEL1 Then
                         value = mChannel1.Mode()
                         comerror = mChannel1.COMError
 
@@ -1091,7 +1091,7 @@ idexit:
                     End If
 
                 Case 16
-                    If curChannel = 1 Then
+                    If curChannel = CHANNEL1 Then
                         value = mChannel1.AmbientTemperature
                         comerror = mChannel1.COMError
                     Else
@@ -1100,7 +1100,7 @@ idexit:
                     End If
 
                 Case 15
-                    If curChannel = 1 Then
+                    If curChannel = CHANNEL1 Then
                         value = mChannel1.DoorStatus()
                         comerror = mChannel1.COMError
                     Else
