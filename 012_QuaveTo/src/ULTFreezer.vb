@@ -368,7 +368,7 @@ Public Class ULTFreezer
                             argadd.TagUpdate(TAGERROR) = 0
                             argadd.Tag = CInt(args(3))
 
-                            If argadd.TagUpdate(0) > 0 Then
+                            If argadd.TagUpdate(SCANTIME) > 0 Then
                                 argadd.Status = ACTIVE
                             Else
                                 argadd.Status = INACTIVE
@@ -376,7 +376,7 @@ Public Class ULTFreezer
 
                             ' A negative scan value turns continuous scanning off. Zero keeps
                             ' it on but leaves the loop INACTIVE.
-                            If argadd.TagUpdate(0) < 0 Then
+                            If argadd.TagUpdate(SCANTIME) < 0 Then
                                 argadd.ContinuesScan = False
                             Else
                                 argadd.ContinuesScan = True
