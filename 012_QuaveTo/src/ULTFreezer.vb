@@ -616,7 +616,7 @@ idexit:
                             ' and a read-only loop's value goes under ".PV" with access 1. The
                             ' units tag is always access 1.
                             If Devices.Item(j).loops.Item(i).RWOption = OPCAccess.READWRITEABLE Then
-                                AddItem(counteritems, Devices.Item(j).name & "." & DEVName & ".SP", 3, Items(counteritems).Value, 64, DateTime.Now, 1000)
+                                AddItem(counteritems, Devices.Item(j).name & "." & DEVName & ".SP", OPCAccess.READWRITEABLE, Items(counteritems).Value, 64, DateTime.Now, 1000)
                             Else
                                 AddItem(counteritems, Devices.Item(j).name & "." & DEVName & ".PV", 1, Items(counteritems).Value, 64, DateTime.Now, 1000)
                             End If
@@ -1128,10 +1128,10 @@ idexit:
                     End If
                 Else
 
-                    SetItemValue(Devices.Item(curDevice).loops.Item(curLoop).Index, value, 192, DateTime.Now)
+                    SetItemValue(Devices.Item(curDevice).loops.Item(curLoop).Index, value, OPCQuality.GOOD, DateTime.Now)
                     Items(Devices.Item(curDevice).loops.Item(curLoop).Index).Value = value
                     If Devices.Item(curDevice).loops.Item(curLoop).UnitFlag Then
-                        SetItemValue(Devices.Item(curDevice).loops.Item(curLoop).UnitIndex, Devices.Item(curDevice).loops.Item(curLoop).Units, 192, DateTime.Now)
+                        SetItemValue(Devices.Item(curDevice).loops.Item(curLoop).UnitIndex, Devices.Item(curDevice).loops.Item(curLoop).Units, OPCQuality.GOOD, DateTime.Now)
                     End If
                     If Devices.Item(curDevice).loops.Item(curLoop).ReadOnce Then
                         Devices.Item(curDevice).loops.Item(curLoop).LoopRead = True
