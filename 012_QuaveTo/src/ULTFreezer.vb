@@ -165,7 +165,6 @@ Public Class ULTFreezer
         Dim i As Integer
         Dim j As Integer
         Dim sSection As String
-        Dim sIndex As String
         Dim sReply As String
         Dim sExists As Boolean
         Dim D As INIREADER
@@ -233,9 +232,8 @@ Public Class ULTFreezer
                 End If
                 mReadTimeout = Convert.ToInt32(D.GetXMLSection("DEVICELIST", "comtimeout", strXMLCfgFile))
                 strMsg = "GetDevice-4.4"
-                sIndex = Convert.ToInt32(D.GetXMLSection("DEVICELIST", "comtimeout", strXMLCfgFile))
                 ' mChannel1 must already exist here, which the constructor ensures.
-                mChannel1.ReadTimeout = Convert.ToInt32(sIndex)
+                mChannel1.ReadTimeout = mReadTimeout
 
                 For i = 0 To mMaxDevices
                     strMsg = "GetDevice-5.1." & i.ToString
