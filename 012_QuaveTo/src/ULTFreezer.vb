@@ -182,7 +182,7 @@ Public Class ULTFreezer
         Dim subitem As Integer
         Dim langadd As LOOPDEF
         Dim comport As String
-        Dim lastcomportIndex As Integer
+        Dim loopsadded As Integer
         Dim k As Integer
 
         Dim iComPort As Integer
@@ -213,7 +213,7 @@ Public Class ULTFreezer
             comport = ""
 
             D = New INIREADER
-            lastcomportIndex = 0
+            loopsadded = 0
 
             strMsg = "GetDevice-4"
 
@@ -405,7 +405,7 @@ Public Class ULTFreezer
                                 argadd.Status = INACTIVE
                             End If
                             ob.loops.Add(argadd)
-                            lastcomportIndex = lastcomportIndex + 1
+                            loopsadded = loopsadded + 1
 
 
                             If subitem > 0 Then
@@ -426,16 +426,16 @@ Public Class ULTFreezer
                                     langadd.Status = ACTIVE
                                     subsublistcursor = subsublistcursor + 4
                                     ob.loops.Add(langadd)
-                                    lastcomportIndex = lastcomportIndex + 1
+                                    loopsadded = loopsadded + 1
                                 Next k
                             End If
                         Next j
                         ' numloops ends as the count of entries actually added, group entries
                         ' and subitems together. The increment above is overwritten here.
-                        ob.numloops = lastcomportIndex
+                        ob.numloops = loopsadded
 
                         Devices.Add(ob)
-                        lastcomportIndex = 0
+                        loopsadded = 0
                     End If
 
                     strMsg = "GetDevice-5.31." & i.ToString
