@@ -180,7 +180,7 @@ Public Class ULTFreezer
         Dim subsublistcursor As Integer
         Dim subCMDs As Integer
         Dim subitem As Integer
-        Dim langadd As LOOPDEF
+        Dim subitemadd As LOOPDEF
         Dim comport As String
         Dim loopsadded As Integer
         Dim k As Integer
@@ -412,20 +412,20 @@ Public Class ULTFreezer
                                 subsublistcursor = 0
                                 ob.numloops = ob.numloops + subitem
                                 For k = 0 To subitem - 1
-                                    langadd = New LOOPDEF
-                                    langadd.name = args((0 + subsublistcursor))
-                                    langadd.RWOption = CShort(args((1 + subsublistcursor)))
-                                    langadd.TagUpdate(TEMPREFRESHTIMER) = args((2 + subsublistcursor))
-                                    langadd.TagUpdate(SCANTIME) = langadd.TagUpdate(TEMPREFRESHTIMER)
-                                    langadd.TagUpdate(REFRESHTIME) = langadd.TagUpdate(SCANTIME)
-                                    langadd.TagUpdate(TAGREFRESH) = -1
-                                    langadd.TagUpdate(TAGERROR) = 0
-                                    langadd.TagUpdate(REFRESHTIME) = langadd.ScanTime
-                                    langadd.Tag = CInt(args((3 + subsublistcursor)))
+                                    subitemadd = New LOOPDEF
+                                    subitemadd.name = args((0 + subsublistcursor))
+                                    subitemadd.RWOption = CShort(args((1 + subsublistcursor)))
+                                    subitemadd.TagUpdate(TEMPREFRESHTIMER) = args((2 + subsublistcursor))
+                                    subitemadd.TagUpdate(SCANTIME) = subitemadd.TagUpdate(TEMPREFRESHTIMER)
+                                    subitemadd.TagUpdate(REFRESHTIME) = subitemadd.TagUpdate(SCANTIME)
+                                    subitemadd.TagUpdate(TAGREFRESH) = -1
+                                    subitemadd.TagUpdate(TAGERROR) = 0
+                                    subitemadd.TagUpdate(REFRESHTIME) = subitemadd.ScanTime
+                                    subitemadd.Tag = CInt(args((3 + subsublistcursor)))
                                     ' add subitems to the end of the loop list
-                                    langadd.Status = ACTIVE
+                                    subitemadd.Status = ACTIVE
                                     subsublistcursor = subsublistcursor + 4
-                                    ob.loops.Add(langadd)
+                                    ob.loops.Add(subitemadd)
                                     loopsadded = loopsadded + 1
                                 Next k
                             End If
