@@ -527,7 +527,7 @@ idexit:
                     If Devices.Item(j).loops.Item(i).SubItems Then
                         Dim DEVName As String = Devices.Item(j).loops.Item(i).name
                         Dim k0 As Integer = 0
-                        Dim tggl As Integer = 0
+                        Dim firstsubitem As Integer = 0
                         Dim SubItms As Integer = Devices.Item(j).loops.Item(i).SubItems
                         ' The group entry gets an Items slot and a DevHandle but no AddItem,
                         ' so no tag is published for it. Its Index stays -1.
@@ -546,7 +546,7 @@ idexit:
                         ' handle and depend on this.
                         DevHandle.Add(tmpitem)
                         counteritems = counteritems + 1
-                        tggl = counteritems
+                        firstsubitem = counteritems
                         ' Subitems were appended directly after their group entry in
                         ' GetDevice, so stepping i forward walks them in order.
                         i = i + 1
@@ -568,7 +568,7 @@ idexit:
                             If Devices.Item(j).loops.Item(ii).UnitFlag Then
 
                                 Devices.Item(j).loops.Item(i).UnitFlag = True
-                                Devices.Item(j).loops.Item(i).UnitIndex = tggl + SubItms
+                                Devices.Item(j).loops.Item(i).UnitIndex = firstsubitem + SubItms
                                 Devices.Item(j).loops.Item(i).Units = Devices.Item(j).loops(ii).Units
                             End If
                             tmpitms.Devloop = i
