@@ -704,7 +704,7 @@ Public Class frmWizard
                 End If
                 ' The range is MINID to MAXID. A value beyond Int16 throws in Convert and is
                 ' caught below with no message.
-                If (iNewAdd < 1) Or (iNewAdd > MAXID) Then
+                If (iNewAdd < MINID) Or (iNewAdd > MAXID) Then
                     MsgBox("Range error: Valid ID range is " + MINID.ToString + " to " + MAXID.ToString + ".", MsgBoxStyle.Information)
                     SybetraCfg.Logger.LogEvent(QuavovexEventLogger.QUAVOVEXEventLogger.LogType.Info, QuavovexEventLogger.QUAVOVEXEventLogger.LogTargets.File, mModName + "." + mProcName + ":Invalid address, value = " + iNewAdd.ToString)
                 Else
