@@ -334,7 +334,7 @@ Public Class frmSearch
     End Sub
     Private Sub SearchForCtrlrID(ByVal I As Integer)
         Try
-            Dim mPort, mID As String
+            Dim mFirmware, mID As String
             Dim mDevice As Object
             Dim cnt As Integer
             ' Counts addresses actually probed; the UI loop copies it to the progress bar.
@@ -346,13 +346,13 @@ Public Class frmSearch
                 My.Application.DoEvents()
                 ComObj.DevAddress = I
 
-                mPort = ComObj.ReadFirmware()
+                mFirmware = ComObj.ReadFirmware()
                 If Not ComObj.ComError Then
                     mID = ComObj.ReadId()
                     ' A firmware reply of two characters or fewer counts as no controller, and the
                     ' port is reset the same way as after a comm error.
-                    If mPort <> "" And mPort.Length > 2 Then
-                        mDevice = New OpcDevice(mPort)
+                    If mFirmware <> "" And mFirmware.Length > 2 Then
+                        mDevice = New OpcDevice(mFirmware)
                         If I <> 0 Then
 
                             mDevice.mPort = sPort
@@ -364,7 +364,7 @@ Public Class frmSearch
                                 mDevice.mDoorStat = True
                                 mDevice.mAmbientProbStat = True
                             End If
-                            ValidateFoundController(mDevice, mPort)
+                            ValidateFoundController(mDevice, mFirmware)
                             ' The device goes into dFound whatever ValidateFoundController
                             ' returns, so a cancelled controller is still reported as found.
                             dFound.Add(mDevice)
