@@ -450,13 +450,12 @@ Public Class frmSearch
             ' For address 7 the default name is "Freezer 7".
             Dim DevName As String = "Freezer " & mDevice.mID
             Dim cntr As Integer = 1
-            Dim DefLoopName As String = DevName
             ' The key follows the list size: with 4 devices already listed the new one is "Dev5".
             Dim tDevice As Object = New OpcDevice("Dev" & (dList.Count + 1).ToString)
             tDevice.mPort = mDevice.mPort
             tDevice.mFirmware = Firmware
             tDevice.mID = mDevice.mID
-            tDevice.mName = DefLoopName
+            tDevice.mName = DevName
             tDevice.mEcho = mEcho
             Dim tlp As Loops
             tlp = New Loops 'need to create an instance of the Loops object

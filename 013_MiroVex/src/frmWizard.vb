@@ -808,15 +808,14 @@ Public Class frmWizard
 
             ' now populate new entry
             Dim newDev As Object, newLoop As Loops, sName As String
-            Dim sDevName As String = "Freezer " + mDevice.mID, sDev As String
+            Dim sDevName As String = "Freezer " + mDevice.mID
             iNewId = 1
-            sDev = sDevName
             ' The object name is "Dev" plus the position it will take in dList1, counting from 1.
             newDev = New OpcDevice("Dev" + CStr(dList1.Count + 1))  ' able to view created object, use this form for UC too
             newDev.mPort = mDevice.mPort
             newDev.mFirmware = Firmware
             newDev.mID = mDevice.mID
-            newDev.mName = sDev
+            newDev.mName = sDevName
             newDev.mEcho = mDevice.mEcho
             ' Add loop collection to freezer device
             'Type status
