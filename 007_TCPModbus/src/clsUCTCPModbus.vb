@@ -237,7 +237,7 @@ Public Class clsUCTCPModbus
         Dim iBaseReg, iLen As Integer
         Dim bCRC() As Byte
         Dim iNumRegs As Integer
-        Dim bcmMode(3) As Byte
+        Dim bFloatBytes(3) As Byte
         Dim fVal As Single
         Dim iWaitCycles As Integer
         ' Read request: slave ID, function 3, start register high and low, register count high and
@@ -314,11 +314,11 @@ Public Class clsUCTCPModbus
                         ' The four data bytes arrive high byte first and are reversed here.
                         ' BitConverter uses the host byte order, and this reversal matches a
                         ' little-endian host.
-                        bcmMode(0) = bResp(6)
-                        bcmMode(1) = bResp(5)
-                        bcmMode(2) = bResp(4)
-                        bcmMode(3) = bResp(3)
-                        fVal = BitConverter.ToSingle(bcmMode, 0)
+                        bFloatBytes(0) = bResp(6)
+                        bFloatBytes(1) = bResp(5)
+                        bFloatBytes(2) = bResp(4)
+                        bFloatBytes(3) = bResp(3)
+                        fVal = BitConverter.ToSingle(bFloatBytes, 0)
                         Item.ItemValue = fVal
                     Case "BOOL"
                         ' Only the first register is looked at; any nonzero bit in either of its
@@ -335,11 +335,11 @@ Public Class clsUCTCPModbus
                     Case "UNLOOKUP"
                         Item.ItemValue = moController.Units(bResp(4))
                     Case "FWTYPE"
-                        bcmMode(0) = bResp(6)
-                        bcmMode(1) = bResp(5)
-                        bcmMode(2) = bResp(4)
-                        bcmMode(3) = bResp(3)
-                        fVal = BitConverter.ToSingle(bcmMode, 0)
+                        bFloatBytes(0) = bResp(6)
+                        bFloatBytes(1) = bResp(5)
+                        bFloatBytes(2) = bResp(4)
+                        bFloatBytes(3) = bResp(3)
+                        fVal = BitConverter.ToSingle(bFloatBytes, 0)
                         ' Codes 1, 10 and 20 map to the names below, and any other value reads as
                         ' "none".
                         If fVal = 1 Then
@@ -360,7 +360,7 @@ Public Class clsUCTCPModbus
     Private Function WriteItemValue(ByVal ModID As Integer, ByVal Item As clsUCOPCItem, ByVal Value As Object) As Boolean
         Dim iBaseReg, iLen, iNumRegs, iWaitCycles As Integer
         Dim bCRC(1), bReq(), bResp() As Byte
-        Dim bcmMode(3) As Byte
+        Dim bFloatBytes(3) As Byte
         Dim iChk(1) As UInt16
         Dim fVal As Single
         iBaseReg = Item.BaseRegister
@@ -381,13 +381,13 @@ Public Class clsUCTCPModbus
             Select Case UCase(Item.DataType)
                 Case "FLOAT"
                     fVal = CSng(Value)
-                    bcmMode = BitConverter.GetBytes(fVal)
+                    bFloatBytes = BitConverter.GetBytes(fVal)
                     ' Sends the float high byte first, the reverse of BitConverter's little-endian
                     ' output, matching how ReadItemValue decodes it.
-                    bReq(7) = bcmMode(3)
-                    bReq(8) = bcmMode(2)
-                    bReq(9) = bcmMode(1)
-                    bReq(10) = bcmMode(0)
+                    bReq(7) = bFloatBytes(3)
+                    bReq(8) = bFloatBytes(2)
+                    bReq(9) = bFloatBytes(1)
+                    bReq(10) = bFloatBytes(0)
                 Case "BOOL"
                     If CBool(Value) Then
                         ' True is written as 0xFFFF and False as 0 in a single register. ReadItemValue
