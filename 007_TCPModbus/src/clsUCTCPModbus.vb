@@ -92,11 +92,11 @@ Public Class clsUCTCPModbus
                     ' the last good value.
                     For Each oLoop In moController.Loops.Values
                         For Each oItem In oLoop.UCItems.Values
-                            oItem.Quality = 0 'bad
+                            oItem.Quality = clsUCOPCItem.OPCQuality.BAD
                         Next
                     Next
-                    moController.FirmwareItem.Quality = 0 'bad
-                    moController.FirmwareVerItem.Quality = 0 'bad
+                    moController.FirmwareItem.Quality = clsUCOPCItem.OPCQuality.BAD
+                    moController.FirmwareVerItem.Quality = clsUCOPCItem.OPCQuality.BAD
                 End Try
                 If Not moSckt Is Nothing Then
                     System.Threading.Thread.Sleep(100)
@@ -204,11 +204,11 @@ Public Class clsUCTCPModbus
                 ElseIf Not moController Is Nothing Then
                     For Each oLoop In moController.Loops.Values
                         For Each oItem In oLoop.UCItems.Values
-                            oItem.Quality = 0 'bad
+                            oItem.Quality = clsUCOPCItem.OPCQuality.BAD
                         Next
                     Next
-                    moController.FirmwareItem.Quality = 0 'bad
-                    moController.FirmwareVerItem.Quality = 0 'bad
+                    moController.FirmwareItem.Quality = clsUCOPCItem.OPCQuality.BAD
+                    moController.FirmwareVerItem.Quality = clsUCOPCItem.OPCQuality.BAD
                 End If
             End If
             ' This pause sets the retry rate after a lost or failed connection. It also lengthens
@@ -219,11 +219,11 @@ Public Class clsUCTCPModbus
         If Not moController Is Nothing Then
             For Each oLoop In moController.Loops.Values
                 For Each oItem In oLoop.UCItems.Values
-                    oItem.Quality = 0 'bad
+                    oItem.Quality = clsUCOPCItem.OPCQuality.BAD
                 Next
             Next
-            moController.FirmwareItem.Quality = 0 'bad
-            moController.FirmwareVerItem.Quality = 0 'bad
+            moController.FirmwareItem.Quality = clsUCOPCItem.OPCQuality.BAD
+            moController.FirmwareVerItem.Quality = clsUCOPCItem.OPCQuality.BAD
         End If
         If Not moSckt Is Nothing Then
             moSckt.Close()
@@ -307,7 +307,7 @@ Public Class clsUCTCPModbus
 
                 ' Quality and timestamp are set once all checks pass, even for a data type the
                 ' Select below does not handle, which keeps its old value.
-                Item.Quality = 192 'good
+                Item.Quality = clsUCOPCItem.OPCQuality.GOOD
                 Item.TimeStamp = Now
                 Select Case UCase(Item.DataType)
                     Case "FLOAT"
