@@ -361,7 +361,6 @@ Public Class clsUCTCPModbus
         Dim iBaseReg, iLen, iNumRegs, iWaitCycles As Integer
         Dim bCRC(1), bReq(), bResp() As Byte
         Dim bFloatBytes(3) As Byte
-        Dim iChk(1) As UInt16
         Dim fVal As Single
         iBaseReg = Item.BaseRegister
         iNumRegs = Item.NumRegisters
