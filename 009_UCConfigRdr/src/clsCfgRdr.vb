@@ -61,7 +61,7 @@ Public Class clsCfgRdr
 
         Dim sAttrs As String
         Dim sAttrData As String
-        Dim bDone As Boolean = False
+        Dim bMoreData As Boolean = False
         Dim sNode As String = ""
         Dim rReadOK As Boolean
 
@@ -80,8 +80,8 @@ Public Class clsCfgRdr
 
         Do
             Try
-                bDone = xtReader.Read()
-                If bDone Then
+                bMoreData = xtReader.Read()
+                If bMoreData Then
                     Try
                         If xtReader.IsStartElement Then
                             sNode = xtReader.LocalName
@@ -110,13 +110,13 @@ Public Class clsCfgRdr
                             Next
                         End If
                     Catch ex As Exception
-                        bDone = False
+                        bMoreData = False
                     End Try
                 End If
             Catch ex As Exception
-                bDone = False
+                bMoreData = False
             End Try
-        Loop Until bDone = False
+        Loop Until bMoreData = False
 
         fsReader.Close()
         fsReader.Dispose()
