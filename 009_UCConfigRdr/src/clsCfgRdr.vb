@@ -63,7 +63,6 @@ Public Class clsCfgRdr
         Dim sAttrData As String
         Dim bMoreData As Boolean = False
         Dim sNode As String = ""
-        Dim rReadOK As Boolean
 
         If msUCCfgFile = "" Then Return False
 
@@ -122,8 +121,7 @@ Public Class clsCfgRdr
         fsReader.Dispose()
 
         'the file was read successfully only when the reader reached its end
-        rReadOK = xtReader.EOF
-        Return rReadOK
+        Return xtReader.EOF
     End Function
     ''' <summary>
     ''' Element and attribute names match case-insensitively; unknown ones are ignored.
